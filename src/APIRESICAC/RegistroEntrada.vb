@@ -1092,7 +1092,9 @@ Public Class RegistroEntrada
         For frame As Integer = 0 To frameNum - 1
 
             bitmap.SelectActiveFrame(System.Drawing.Imaging.FrameDimension.Page, frame)
-            Dim image As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(bitmap, System.Drawing.Imaging.ImageFormat.Bmp)
+            Dim bmp As New MemoryStream()
+            bitmap.Save(bmp, System.Drawing.Imaging.ImageFormat.Bmp)
+            Dim image As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(bmp.ToArray())
             ' Scales the image to its physical size, since PDF units are 72 per inch. For example,
             ' a 200 dpi scan is drawn at 36 percent. SetAbsolutePosition places it 5 points from
             ' the bottom-left corner.

@@ -24,7 +24,7 @@ Public Class RegistroSalida
     Public Function registrarsalida(ByVal salida As RegistroSalidaFicha, ByVal ficherooriginal As String, ByVal resumen As String, ByVal delegacion As Integer, ByVal remite As String, usuario As String, Optional tiporeg As String = "N") As String
         Dim strerror As String = ""
         Dim marcaerror As Integer = 0
-        Dim objBBDD As New ApiRes_2.APIRESICAC.connabog
+        Dim objBBDD As New ApiRes_2.connabog
         Dim sql As String = ""
         Dim resTUR_SS, resTURSSError As String
         Try
@@ -1048,7 +1048,9 @@ Public Class RegistroSalida
         ' Page loop
         For frame = 0 To countPages - 1
             mapaBits.SelectActiveFrame(FrameDimension.Page, frame)
-            Dim imagenPagina As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(mapaBits, ImageFormat.Bmp)
+            Dim bmp As New MemoryStream()
+            mapaBits.Save(bmp, ImageFormat.Bmp)
+            Dim imagenPagina As iTextSharp.text.Image = iTextSharp.text.Image.GetInstance(bmp.ToArray())
             ' Scales the frame to its physical size. At 200 dpi the factor is 72 / 200 × 100 = 36
             ' percent. Frames still larger than A4 after scaling are not reduced further.
             imagenPagina.ScalePercent(72.0F / imagenPagina.DpiX * 100.0F)
