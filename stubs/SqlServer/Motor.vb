@@ -214,7 +214,7 @@ Namespace SqlServer
             Dim sql As String = trozos.ToString().TrimEnd()
             If Regex.IsMatch(sql, "^\s*CREATE\s+TABLE\b", RegexOptions.IgnoreCase) Then
                 sql = Regex.Replace(sql, "\b(?:big)?int\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
-                sql = Regex.Replace(sql, "\b(n?varchar|n?char|n?text)(\s*\(\s*max\s*\)|\s*\(\s*\d+\s*\))?", Function(m) m.Value.Replace(" ", "").Replace("(max)", "_max").Replace("(MAX)", "_max") & " COLLATE NOCASE", RegexOptions.IgnoreCase)
+                sql = Regex.Replace(sql, "\b(n?varchar|n?char|n?text)\b(\s*\(\s*max\s*\)|\s*\(\s*\d+\s*\))?", Function(m) m.Value.Replace(" ", "").Replace("(max)", "_max").Replace("(MAX)", "_max") & " COLLATE NOCASE", RegexOptions.IgnoreCase)
             End If
             Return sql & limite
         End Function
