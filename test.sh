@@ -12,6 +12,7 @@ datos=$(mktemp -d)
 mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "$datos/db" src/sql/schema.sql > "$datos/sqlserver.log" 2>&1 &
 servidor=$!
 trap 'kill $servidor 2>/dev/null; rm -rf "$datos"' EXIT
+export TMPDIR="$datos"
 until grep -q escuchando "$datos/sqlserver.log"; do kill -0 $servidor; sleep 0.2; done
 # Without an AppDomain of its own the runner is the entry assembly, whose config Mono's settings read.
 bin=tests/ApiRes2.Tests/bin/Debug/net48

@@ -536,7 +536,7 @@ Public Class RegistroEntrada
                 ' The prefix is matched literally, including the current year and three
                 ' backslashes, since VB strings have no escapes. A path without that exact text is
                 ' stored unchanged.
-                nombrefichero = Replace(strruta & nombrefichero, "\\nas.example\Registro\DATA\registros" & Date.Now.Year & "\entrada\\\", "\\")
+                nombrefichero = Replace(nombrefichero, "\\nas.example\Registro\DATA\registros" & Date.Now.Year & "\entrada\\\", "\\")
                 Dim parameterFichero = sqlCmd.Parameters.AddWithValue("@Fichero", nombrefichero)
                 Dim parameterResumen = sqlCmd.Parameters.AddWithValue("@Resumen", resumen)
                 Dim parameterAnio = sqlCmd.Parameters.AddWithValue("@Anio", year1)

@@ -229,7 +229,7 @@ Namespace SqlServer
                 accion(Sub(resultado)
                            If resultado.NuevaBase IsNot Nothing Then r.EnvChange(1, r.Texto(resultado.NuevaBase), r.Texto("master"))
                            If resultado.Columnas.Count > 0 Then r.Tabla(resultado)
-                           r.Done(fin, CUShort(If(fin = &HFD, 1, 0) Or If(resultado.Afectadas >= 0, &H10, 0)), resultado.Afectadas)
+                           r.Done(fin, CUShort(If(fin = &HFD, 1, 0) Or If(resultado.Afectadas >= 0, &H10, 0)), resultado.Afectadas, CUShort(If(resultado.Columnas.Count > 0, &HC1, &HC5)))
                            hubo = True
                        End Sub)
                 If fin = &HFD Then r.Done(&HFD, 0, 0)

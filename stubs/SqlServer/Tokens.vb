@@ -48,10 +48,11 @@ Namespace SqlServer
             Bytes(BitConverter.GetBytes(1))
         End Sub
 
-        Public Sub Done(ByVal token As Byte, ByVal estado As UShort, ByVal filas As Long)
+        ''' <summary>comando is 0xC1 after a SELECT; the client counts the rows of other statements only.</summary>
+        Public Sub Done(ByVal token As Byte, ByVal estado As UShort, ByVal filas As Long, Optional ByVal comando As UShort = &HC5)
             Bytes(token)
             U16(estado)
-            U16(&HC1)
+            U16(comando)
             Bytes(BitConverter.GetBytes(Math.Max(filas, 0L)))
         End Sub
 
