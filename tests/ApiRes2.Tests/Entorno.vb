@@ -51,6 +51,22 @@ Friend Module Entorno
         c.ExecSql("INSERT INTO cabogados3.dbo.FASIGNA (CLAVEUNICA, numero, REGISTRO, SITUACION, defendidonif) VALUES (901, 91, '2026000901', 'T', '88888888Y')")
     End Sub
 
+    ''' <summary>The signing certificate where selloRegistro looks first, with the password that it passes.</summary>
+    Public ReadOnly Certificado As String = Path.Combine(Directory.GetCurrentDirectory(), "c:/firma/Sello/api/SELLOCAMERFIRMA.p12")
+
+    Public Sub CrearCertificado()
+        If File.Exists(Certificado) Then Return
+        Directory.CreateDirectory(Path.GetDirectoryName(Certificado))
+        Dim clave As String = Path.Combine(Raiz, "sello.key"), publico As String = Path.Combine(Raiz, "sello.crt")
+        For Each orden As String In {"req -x509 -newkey rsa:2048 -nodes -keyout """ & clave & """ -out """ & publico & """ -days 365 -subj ""/CN=Sello de prueba""",
+                                     "pkcs12 -export -in """ & publico & """ -inkey """ & clave & """ -out """ & Certificado & """ -passout pass:CERTIFICATE_PASSWORD -keypbe PBE-SHA1-3DES -certpbe PBE-SHA1-3DES -macalg sha1"}
+            Using proceso As Process = Process.Start(New ProcessStartInfo("openssl", orden) With {.UseShellExecute = False, .RedirectStandardError = True})
+                proceso.StandardError.ReadToEnd()
+                proceso.WaitForExit()
+            End Using
+        Next
+    End Sub
+
     Public Function Contador(ByVal clave As String) As Integer
         Return CInt(New connabog().CreateDataSet("SELECT valor FROM REGES.dbo.Parametros WHERE clave = '" & clave & Year(Now) & "'").Tables(0).Rows(0)(0))
     End Function
