@@ -262,7 +262,7 @@ Namespace SqlServer
                     Dim largo As Integer = U8()
                     If largo = 0 Then Return DBNull.Value
                     Dim b() As Byte = Tomar(largo)
-                    Dim dias As Integer = b(largo - 3) Or b(largo - 2) << 8 Or b(largo - 1) << 16
+                    Dim dias As Integer = b(largo - 3) Or CInt(b(largo - 2)) << 8 Or CInt(b(largo - 1)) << 16
                     Dim unidades As Long = 0
                     For i As Integer = largo - 4 To 0 Step -1
                         unidades = unidades * 256 + b(i)
