@@ -14,7 +14,6 @@ Namespace SqlServer
         Private ReadOnly pendientes As New Dictionary(Of Integer, List(Of Byte))
         Private ReadOnly secuencia As New Dictionary(Of Integer, UInteger)
         Private ReadOnly ventana As New Dictionary(Of Integer, UInteger)
-        Private Shared ReadOnly Intercalacion() As Byte = {&H9, &H4, &HD0, &H0, &H34}
 
         Public Sub New(ByVal socket As TcpClient, ByVal carpeta As String)
             red = socket.GetStream()
@@ -177,7 +176,7 @@ Namespace SqlServer
             End Try
             baseLogin = motor.BaseDatos
             r.EnvChange(1, r.Texto(motor.BaseDatos), r.Texto("master"))
-            r.EnvChange(7, Intercalacion, New Byte() {})
+            r.EnvChange(7, Respuesta.Intercalacion, New Byte() {})
             Dim programa() As Byte = Encoding.Unicode.GetBytes("Microsoft SQL Server")
             r.Bytes(&HAD)
             r.U16(CUShort(1 + 4 + 1 + programa.Length + 4))
@@ -224,13 +223,11 @@ Namespace SqlServer
 
         ''' <summary>Writes each statement's result, and the error that ends the request, as TDS tokens.</summary>
         Private Sub Correr(ByVal r As Respuesta, ByVal fin As Byte, ByVal accion As Action(Of Action(Of Resultado)))
-            Dim hubo As Boolean = False
             Try
                 accion(Sub(resultado)
                            If resultado.NuevaBase IsNot Nothing Then r.EnvChange(1, r.Texto(resultado.NuevaBase), r.Texto("master"))
                            If resultado.Columnas.Count > 0 Then r.Tabla(resultado)
                            r.Done(fin, CUShort(If(fin = &HFD, 1, 0) Or If(resultado.Afectadas >= 0, &H10, 0)), resultado.Afectadas, CUShort(If(resultado.Columnas.Count > 0, &HC1, &HC5)))
-                           hubo = True
                        End Sub)
                 If fin = &HFD Then r.Done(&HFD, 0, 0)
             Catch ex As Exception

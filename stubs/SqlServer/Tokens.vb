@@ -6,7 +6,8 @@ Namespace SqlServer
     ''' <summary>A TDS response being built: ENVCHANGE, LOGINACK, COLMETADATA, ROW, ERROR and DONE tokens.</summary>
     Public Class Respuesta
         Private ReadOnly datos As New MemoryStream
-        Private Shared ReadOnly Intercalacion() As Byte = {&H9, &H4, &HD0, &H0, &H34}
+        ''' <summary>The server's collation (Latin1_General, case-insensitive): code page 1252 for varchar.</summary>
+        Public Shared ReadOnly Intercalacion() As Byte = {&H9, &H4, &HD0, &H0, &H34}
         Private Shared ReadOnly Ansi As Encoding = Encoding.GetEncoding(1252)
         Private Shared ReadOnly Origen As New Date(1900, 1, 1)
 
