@@ -5,11 +5,7 @@
 # results, and stops the stand-ins.
 set -euo pipefail
 cd "$(dirname "$0")/.."
-SUDO=""; [ "$(id -u)" -eq 0 ] || SUDO=sudo
-for host in db2.example db1.example dbhost.example ca.signfiles.com; do
-  grep -q "[[:space:]]$host\b" /etc/hosts || echo "127.0.0.1 $host" | $SUDO tee -a /etc/hosts >/dev/null
-done
-for proyecto in example stubs/SqlServer stubs/TSAServer; do dotnet build $proyecto -nologo -v q >/dev/null; done
+dotnet build example -nologo -v q >/dev/null
 export LANG=es_ES.UTF-8 MONO_IOMAP=all
 muestra=$(readlink -f "${1:-example/muestra.pdf}")
 datos=$(mktemp -d)
@@ -37,12 +33,7 @@ anio=$(date +%Y)
     parametro "sello${tipo}horacoordenadax" 420; parametro "sello${tipo}horacoordenaday" 770
   done
 } > "$datos/ejemplo.sql"
-mono stubs/SqlServer/bin/Debug/net48/SqlServer.exe "$datos/db" src/sql/schema.sql "$datos/ejemplo.sql" > "$datos/sqlserver.log" 2>&1 &
-servidor=$!
-mono stubs/TSAServer/bin/Debug/net48/TSAServer.exe "$datos/tsa" > "$datos/tsa.log" 2>&1 &
-sellador=$!
-trap 'kill $servidor $sellador 2>/dev/null; rm -rf "$datos"' EXIT
-until grep -q escuchando "$datos/sqlserver.log" && grep -q escuchando "$datos/tsa.log"; do kill -0 $servidor $sellador; sleep 0.2; done
+source stubs/iniciar.sh src/sql/schema.sql "$datos/ejemplo.sql"
 # The certificate where selloRegistro looks (c:\firma\Sello\api\), below the example's working folder.
 mkdir -p "$datos/c:/firma/Sello/api"
 openssl req -x509 -newkey rsa:2048 -nodes -keyout "$datos/sello.key" -out "$datos/sello.crt" -days 365 -subj "/CN=Sello de ejemplo" 2>/dev/null
