@@ -10,6 +10,7 @@ source stubs/iniciar.sh src/sql/schema.sql
 export TMPDIR="$datos"
 # Without an AppDomain of its own the runner is the entry assembly, whose config Mono's settings read.
 bin=tests/ApiRes2.Tests/bin/Debug/net48
-cp "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/*.dll "$HOME"/.nuget/packages/xunit.runner.console/2.9.3/tools/net48/xunit.console.exe "$bin/"
+runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/xunit.runner.console/2.9.3/tools/net48"
+cp "$runner"/*.dll "$runner/xunit.console.exe" "$bin/"
 cp "$bin/ApiRes2.Tests.dll.config" "$bin/xunit.console.exe.config"
 mono "$bin/xunit.console.exe" "$bin/ApiRes2.Tests.dll" -noappdomain "$@"

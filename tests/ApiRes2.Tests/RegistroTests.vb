@@ -21,7 +21,8 @@ Public Class RegistroTests
         Assert.True(File.Exists(resultado), resultado)
         Assert.Contains(CStr(numero), Entorno.Texto(resultado))
         Dim carpeta As String = Path.Combine(Entorno.Raiz, originales)
-        Assert.Single(Directory.GetFiles(carpeta, "*-numre" & numero & ".pdf"))
+        Dim convertido As String = Directory.GetFiles(carpeta, "*-numre" & numero & ".pdf").Single()
+        Assert.Equal(If(original.EndsWith(".tif"), 2, 1), New iTextSharp.text.pdf.PdfReader(convertido).NumberOfPages)
         Dim extension As String = Path.GetExtension(original)
         If extension <> ".pdf" Then
             Dim copia As String = Directory.GetFiles(Path.Combine(carpeta, If(extension = ".docx", "documentos", "Imagenes")), "*-numre" & numero & extension).Single()
