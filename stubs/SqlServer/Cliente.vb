@@ -30,7 +30,7 @@ Namespace SqlServer
                     If reinicio Then
                         SyncLock Motor.Cerrojo
                             If motor.EnTransaccion Then motor.Transaccion("ROLLBACK")
-                            motor.Usar(baseLogin)
+                            If motor.BaseDatos <> baseLogin Then motor.Usar(baseLogin)
                         End SyncLock
                         r.EnvChange(18, New Byte() {}, New Byte() {})
                     End If
