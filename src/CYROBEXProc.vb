@@ -110,6 +110,7 @@ Public Class CYROBEXProc
         consulta = consulta + " reges.dbo.departamentos ON usuarios.codigoDepartamento = departamentos.codigo where usuario='" & Replace(usuario, "'", "''") & "'"
 
         Dim dsusuario As DataSet = cx.CreateDataSet(consulta)
+        If dsusuario.Tables(0).Rows.Count = 0 Then Return "NULO"
         Return dsusuario.Tables(0).Rows(0).Item("codep") & "-" & dsusuario.Tables(0).Rows(0).Item("codof")
 
 
@@ -260,6 +261,7 @@ Public Class CYROBEXProc
         Dim Imagen As iTextSharp.text.Image = Nothing
         Dim dicPage As PdfDictionary = Nothing
         Dim ruta As String
+        Dim salidaSello As FileStream = Nothing
 
 
         Imagen = iTextSharp.text.Image.GetInstance(IIf(tipo = "entrada", getParametro("selloentrada"), getParametro("sellosalida")))
@@ -289,7 +291,8 @@ Public Class CYROBEXProc
                 Next
 
             End If
-            stamper = New iTextSharp.text.pdf.PdfStamper(reader, New FileStream(outputFile, FileMode.Create))
+            salidaSello = New FileStream(outputFile, FileMode.Create)
+            stamper = New iTextSharp.text.pdf.PdfStamper(reader, salidaSello)
             If watermarkFont Is Nothing Then watermarkFont = iTextSharp.text.pdf.BaseFont.CreateFont(ruta & "\HELVETICA.TTF", iTextSharp.text.pdf.BaseFont.CP1252, iTextSharp.text.pdf.BaseFont.EMBEDDED)
             If watermarkFontColor Is Nothing Then watermarkFontColor = iTextSharp.text.BaseColor.BLACK
 
@@ -390,14 +393,14 @@ Public Class CYROBEXProc
                 Dim f2 As New Firmapfx
 
                 f2.location = "Organización Ejemplo - Calle Ejemplo 1 - 00000 - CIUDAD "
-                f2.reason = "Firma del sistema Registro E/S - Entrada "
+                f2.reason = "Firma del sistema Registro E/S - Salida "
 
                 ficherofirmado = f2.firmapdf(outputFile, ficheroreg, vrutaCertificado, passw, "http://ca.signfiles.com/TSAServer.aspx")
 
 
             End If
             If ficherofirmado = "Error Firma" Then
-                If Not File.Exists(outputFile) Then
+                If File.Exists(outputFile) Then
                     Dim ficheronfir As String
                     ficheronfir = Replace(outputFile, "_F.pdf", "_SF.pdf", 1, -1, CompareMethod.Binary)
                     File.Move(outputFile, ficheronfir)
@@ -414,7 +417,10 @@ Public Class CYROBEXProc
             Dim fichp12 As New FileInfo(ficherofirmado)
 
         Catch ex As Exception
-
+            ' El llamador no debe dar por sellado un fichero que no lo está
+            If reader IsNot Nothing Then reader.Close()
+            If salidaSello IsNot Nothing Then salidaSello.Close()
+            Throw
         End Try
 
     End Sub
@@ -474,7 +480,8 @@ Public Class Registro
 
     ' Esta función se encarga de bloquear el acceso a la tabla Parametros para poder obtener en exclusividad un nuevo
     ' número de registro
-    Private Sub bloqueaNumeroRegistro(ByVal tipoRegistro As String)
+    ' Devuelve False cuando ha fallado el acceso a la tabla
+    Private Function bloqueaNumeroRegistro(ByVal tipoRegistro As String) As Boolean
 
         Dim sqlBloqueaNumeroRegistro As String
         Dim queryBloqueaNumeroRegistro As SqlClient.SqlCommand
@@ -489,9 +496,12 @@ Public Class Registro
             cnnRegEntrada.Open()
             queryBloqueaNumeroRegistro = New SqlClient.SqlCommand(sqlBloqueaNumeroRegistro, cnnRegEntrada)
             queryBloqueaNumeroRegistro.Parameters.AddWithValue("@clave", tipoRegistro & Year(Now))
+            ' Sin fila para la clave (primer número del año) no hay nada que bloquear: getNumeroRegistro la crea bloqueada
+            Dim queryExisteNumeroRegistro As New SqlClient.SqlCommand("SELECT COUNT(*) FROM Parametros WHERE clave = @clave;", cnnRegEntrada)
+            queryExisteNumeroRegistro.Parameters.AddWithValue("@clave", tipoRegistro & Year(Now))
 
             ' Ejecutamos mientras no se bloquee el registro
-            While (Not resultadoQueryBloqueaNumeroRegistro)
+            While (Not resultadoQueryBloqueaNumeroRegistro) AndAlso queryExisteNumeroRegistro.ExecuteScalar() > 0
                 resultadoQueryBloqueaNumeroRegistro = (queryBloqueaNumeroRegistro.ExecuteNonQuery <> 0)
             End While
         
@@ -499,12 +509,14 @@ Public Class Registro
             queryBloqueaNumeroRegistro.Dispose()
             ' Cerramos conexión
             cnnRegEntrada.Close()
+            Return True
 
         Catch ex As Exception
             MsgBox("No se puede obtener un número de registro. Inténtelo de nuevo pasados unos segundos " & vbCr & ex.Message, MsgBoxStyle.Information)
         End Try
+        Return False
 
-    End Sub
+    End Function
 
     ' Esta función se encarga de suministrar nuevos números de registro
     Public Function getNumeroRegistro(ByVal tipoRegistro As String) As Long
@@ -518,8 +530,8 @@ Public Class Registro
 
         Try
 
-            ' Llamamos a la función que bloquea los números de registro
-            bloqueaNumeroRegistro(tipoRegistro)
+            ' Llamamos a la función que bloquea los números de registro; sin bloqueo no hay número
+            If Not bloqueaNumeroRegistro(tipoRegistro) Then Return numeroRegistro
 
             ' La consulta que obtiene el número de registro
             sqlNumeroRegistro = "SELECT valor FROM Parametros WHERE clave = @clave;"
@@ -545,7 +557,8 @@ Public Class Registro
                     parametroParaRegistrar = "Número de registros de salida del año " & Year(Now)
                 End If
 
-                ' b) Registramos el nuevo parámetro
+                ' b) Registramos el nuevo parámetro, con el primer número
+                numeroRegistro = 1
                 registraParametro(tipoRegistro & Year(Now), parametroParaRegistrar, 1, "int", True)
             End If
 
@@ -617,7 +630,8 @@ Public Class Registro
         Try
 
             ' Definimos el código de la query que desbloquea el número de registro
-            sqlDesbloqueaNumeroRegistro = "UPDATE Parametros SET valor = " & numeroRegistro & ", bloqueado = 0 WHERE clave = @clave AND bloqueado = 1;"
+            ' Sin número (no se pudo leer el contador) el valor guardado no cambia
+            sqlDesbloqueaNumeroRegistro = "UPDATE Parametros SET valor = " & IIf(numeroRegistro = 0, "valor", numeroRegistro) & ", bloqueado = 0 WHERE clave = @clave AND bloqueado = 1;"
             ' Y su conexión
             cnnDesbloqueoNumeroRegistro = New SqlClient.SqlConnection(My.Settings.ConnectionString)
             cnnDesbloqueoNumeroRegistro.Open()

@@ -26,8 +26,8 @@ Public Module RegistroSalidaFichaDAL
         Dim sProviderName As String = "System.Data.SqlClient"
         Const sDatabase As String = "REGES"
         Const sDataSource As String = "dbhost.example"
-        Const sUserName As String = "sa"
-        Const sPassword As String = "<password>"
+        Dim sUserName As String = My.Settings.UsuarioBD
+        Dim sPassword As String = My.Settings.ClaveBD
         Dim sProviderConnection As New SqlClient.SqlConnectionStringBuilder
         ' Set the properties for the data source.
         With sProviderConnection

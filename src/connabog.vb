@@ -20,8 +20,8 @@ Public Class connabog
     Public Function StrConexion() As String
         Try
             Dim strcon As String
-            strcon = "Data Source=db2.example;Initial Catalog=CAbogados;Persist Security Info=True;User ID=sa"
-            strcon = strcon & "; password=<password>"
+            strcon = "Data Source=db2.example;Initial Catalog=CAbogados;Persist Security Info=True;User ID=" & My.Settings.UsuarioBD
+            strcon = strcon & "; password=" & My.Settings.ClaveBD
 
             Return strcon
         Catch ex As Exception
@@ -33,7 +33,7 @@ Public Class connabog
         Try
             Dim strcon As String
             strcon = "Data Source=db2.example;Initial Catalog=CABOGADOS;Persist Security Info=True;Connect Timeout=60"
-            strcon = strcon & ";user id=sa; password=<password> ;providerName=System.Data.SqlClient"
+            strcon = strcon & ";user id=" & My.Settings.UsuarioBD & "; password=" & My.Settings.ClaveBD & " ;providerName=System.Data.SqlClient"
 
 
             Return strcon
@@ -296,13 +296,12 @@ Public Class connabog
         Dim dia As Integer
         Dim valor As String
 
-        ' Formatting and parsing back drops the time of day. The text form of fechaok inserted
-        ' into the query follows the current culture's date format, which SQL Server must also
-        ' interpret.
-        fechaok = CDate(Format(fecha, "dd/MM/yyyy"))
+        ' The time of day is dropped. The date goes to the server as a parameter, so no culture's
+        ' text form of it is involved.
+        fechaok = fecha.Date
 
         Dim strsql As String
-        strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha='" & fechaok & "'"
+        strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha=@fecha"
 
         Dim objdatos As New connabog()
         Dim dss As DataSet
@@ -312,7 +311,7 @@ Public Class connabog
         ' weekend.
         dias = NFEST(partido)
 
-        dss = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido))
+        dss = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido), New SqlParameter("@fecha", fechaok))
         If dss.Tables(0).Rows.Count = 0 Then
             ' With Sunday as the first day, 1 is Sunday and 7 is Saturday. Both count as
             ' non-working days.
@@ -338,15 +337,15 @@ Public Class connabog
         Dim dia As Integer
         Dim valor As String
 
-        fechaok = CDate(Format(fecha, "dd/MM/yyyy"))
+        fechaok = fecha.Date
 
         Dim strsql As String
-        strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha='" & fechaok & "'"
+        strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha=@fecha"
 
         Dim objdatos As New connabog()
         Dim dss As DataSet
 
-        dss = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido))
+        dss = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido), New SqlParameter("@fecha", fechaok))
         If dss.Tables(0).Rows.Count = 0 Then
             valor = "NO"
             dia = Weekday(fechaok, FirstDayOfWeek.Sunday)
@@ -510,8 +509,8 @@ Public Class connabog
     Public Function conexDeleg() As String
         Try
             Dim strcon As String
-            strcon = "Data Source=db2.example;Initial Catalog=EXPJGDELEG;Persist Security Info=True;User ID=sa"
-            strcon = strcon & "; password=<password>"
+            strcon = "Data Source=db2.example;Initial Catalog=EXPJGDELEG;Persist Security Info=True;User ID=" & My.Settings.UsuarioBD
+            strcon = strcon & "; password=" & My.Settings.ClaveBD
 
             Return strcon
         Catch ex As Exception
@@ -557,11 +556,13 @@ Public Class connabog
         ' Any torden other than "EXP" or "LIS" leaves sql empty, and the fill then throws.
         sql = ""
         If torden = "EXP" Then
-            sql = "select ordenexp from Tpetic where delegacion=@deleg"
+            ' One statement increments the counter and gives back its previous value, so two
+            ' requests at the same time never get the same number.
+            sql = "update Tpetic SET ordenexp = ordenexp + 1 OUTPUT inserted.ordenexp - 1 where delegacion=@deleg"
         End If
 
         If torden = "LIS" Then
-            sql = "select ordenlistado from Tpetic where delegacion='3'"
+            sql = "select ordenlistado from Tpetic where delegacion=@deleg"
         End If
 
         ds = CreateDataSetParams(sql, conexDeleg(), New SqlParameter("@deleg", deleg))
@@ -574,16 +575,6 @@ Public Class connabog
         Catch ex As Exception
             numor = 0
         End Try
-        Dim n As Integer
-        Dim sql1 As String
-        n = numor + 1
-        If torden = "EXP" Then
-            ' The read and this update run as separate commands on separate connections with no
-            ' transaction around them.
-            sql1 = "update Tpetic SET ordenexp =" & n & " where delegacion=@deleg"
-            ExecSqlParams(sql1, conexDeleg(), New SqlParameter("@deleg", deleg))
-        End If
-
         If torden = "LIS" Then
         End If
         numor = numor + 1
@@ -620,8 +611,9 @@ Public Class connabog
     Public Function Validar_NIF(ByVal nif As String) As Boolean
         nif = UCase(nif)
         Dim DNI As String
-        ' Drops the last character, taken as the check letter. An empty nif gives length -1, which
-        ' Mid rejects with an exception.
+        ' An empty nif has no check letter to drop and is not valid.
+        If Len(nif) = 0 Then Return False
+        ' Drops the last character, taken as the check letter.
         DNI = Mid(nif, 1, Len(nif) - 1)
         ' At least 7 numeric characters must precede the letter; otherwise the result is False
         ' without calculating anything.
@@ -714,16 +706,16 @@ Public Class connabog
         ' The cutoff is nine months before now, with the time of day removed. Example: called
         ' during 15 October, it keeps assignments whose FECHASITUACION is after 15 January.
         hoy = DateAdd(DateInterval.Month, -9, DateTime.Now)
-        hoy9 = CDate(Format(hoy, "dd/MM/yyyy"))
+        hoy9 = hoy.Date
 
         strsql = "SELECT cabogados3.dbo.FASIGNA.CLAVEUNICA as clave,cabogados3.dbo.FASIGNA.REGISTRO as nie, cabogados3.dbo.FASIGNA.FECHASITUACION, cabogados3.dbo.FASIGNA.SITUACION as SITUACION"
 
-        strsql = strsql & " from  cabogados3.dbo.FASIGNA LEFT JOIN cabogados.dbo.FLISTAPEN ON cabogados3.dbo.FASIGNA.REGISTRO = cabogados.dbo.FLISTAPEN.REGISTRO where cabogados3.dbo.FASIGNA.defendidonif=@dni and cabogados3.dbo.FASIGNA.FECHASITUACION>'" & hoy9 & "' and cabogados3.dbo.FASIGNA.SITUACION is not null " _
+        strsql = strsql & " from  cabogados3.dbo.FASIGNA LEFT JOIN cabogados.dbo.FLISTAPEN ON cabogados3.dbo.FASIGNA.REGISTRO = cabogados.dbo.FLISTAPEN.REGISTRO where cabogados3.dbo.FASIGNA.defendidonif=@dni and cabogados3.dbo.FASIGNA.FECHASITUACION>@hoy9 and cabogados3.dbo.FASIGNA.SITUACION is not null " _
                & " order by fecha desc"
 
         Dim ds As DataSet
 
-        ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@dni", dni))
+        ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@dni", dni), New SqlParameter("@hoy9", hoy9))
 
         ' Only the newest row by fecha is examined. When its SITUACION is one of the listed codes,
         ' the result is 0, the same as having no match.
@@ -882,8 +874,8 @@ Public Class connabog
     Public Function conexsend() As String
         Try
             Dim strcon As String
-            strcon = "Data Source=db1.example;Initial Catalog=SENDFABOGADO;Persist Security Info=True;User ID=sa"
-            strcon = strcon & "; password=<password_send>"
+            strcon = "Data Source=db1.example;Initial Catalog=SENDFABOGADO;Persist Security Info=True;User ID=" & My.Settings.UsuarioBD
+            strcon = strcon & "; password=" & My.Settings.ClaveBDSend
 
 
             Return strcon
@@ -944,15 +936,14 @@ Public Class connabog
 
         Dim strsql As String
         strsql = "insert into comunicaciones (numero, colegiado, respuesta, idsolicitud, fecha, texto)"
-        ' The ? markers take telefono, resultado, idsolicitud and texto in that order. colegiado
-        ' and the current time are written into the text. The #...# date uses the current
-        ' culture's format and must be readable by the Access engine.
-        strsql = strsql & " values(?," & colegiado & ",?,?,#" & Date.Now & "#" & ",?)"
+        ' The ? markers take telefono, resultado, idsolicitud, the current time and texto in that
+        ' order. colegiado is written into the text.
+        strsql = strsql & " values(?," & colegiado & ",?,?,?,?)"
 
         ' If the full insert fails, a row holding only the colegiado is written instead. An error
         ' in that fallback insert propagates. Otherwise the result is always "OK".
         Try
-            ExecSqlcomuParams(strsql, New OleDbParameter("@numero", telefono), New OleDbParameter("@respuesta", resultado), New OleDbParameter("@idsolicitud", idsolicitud), New OleDbParameter("@texto", texto))
+            ExecSqlcomuParams(strsql, New OleDbParameter("@numero", telefono), New OleDbParameter("@respuesta", resultado), New OleDbParameter("@idsolicitud", idsolicitud), New OleDbParameter("@fecha", OleDbType.Date) With {.Value = Date.Now}, New OleDbParameter("@texto", texto))
         Catch ex As Exception
             strsql = "insert into comunicaciones (Colegiado) values(" & colegiado & ")"
             ExecSqlcomu(strsql)
@@ -1099,8 +1090,8 @@ Public Class connabog
     Public Function StrConexionReges() As String
         Try
             Dim strcon As String
-            strcon = "Data Source=db2.example;Initial Catalog=REGES;Persist Security Info=True;User ID=sa"
-            strcon = strcon & "; password=<password>"
+            strcon = "Data Source=db2.example;Initial Catalog=REGES;Persist Security Info=True;User ID=" & My.Settings.UsuarioBD
+            strcon = strcon & "; password=" & My.Settings.ClaveBD
 
             Return strcon
         Catch ex As Exception

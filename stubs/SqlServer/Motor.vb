@@ -1,8 +1,8 @@
 ' Stand-in for Microsoft SQL Server (a test double written for this project, not the real server).
 ' The engine: one SQLite file per database in the data folder, and a translation of the T-SQL that
 ' the back end sends or ships (bracketed names, dbo, three- and four-part names, TOP, INSERT without
-' INTO, DELETE without FROM, SCOPE_IDENTITY, @@ROWCOUNT, SET options, several statements in a batch,
-' CREATE DATABASE, USE, CREATE TABLE with IDENTITY, CREATE PROCEDURE and dates).
+' INTO, DELETE without FROM, UPDATE with OUTPUT, SCOPE_IDENTITY, @@ROWCOUNT, SET options, several
+' statements in a batch, CREATE DATABASE, USE, CREATE TABLE with IDENTITY, CREATE PROCEDURE and dates).
 Imports System.Globalization
 Imports Mono.Data.Sqlite
 
@@ -216,6 +216,9 @@ Namespace SqlServer
                 sql = Regex.Replace(sql, "\b(?:big)?int\s+IDENTITY\s*\(\s*\d+\s*,\s*\d+\s*\)(\s+NOT\s+NULL)?(\s+PRIMARY\s+KEY)?", "INTEGER PRIMARY KEY AUTOINCREMENT", RegexOptions.IgnoreCase)
                 sql = Regex.Replace(sql, "\b(n?varchar|n?char|n?text)\b(\s*\(\s*max\s*\)|\s*\(\s*\d+\s*\))?", Function(m) m.Value.Replace(" ", "").Replace("(max)", "_max").Replace("(MAX)", "_max") & " COLLATE NOCASE", RegexOptions.IgnoreCase)
             End If
+            ' UPDATE ... OUTPUT inserted.x ... WHERE ... is SQLite's UPDATE ... WHERE ... RETURNING x.
+            Dim salida As Match = Regex.Match(sql, "^(\s*UPDATE\b.*?)\s+OUTPUT\s+(.*?)\s+(WHERE\b.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            If salida.Success Then sql = salida.Groups(1).Value & " " & salida.Groups(3).Value & " RETURNING " & Regex.Replace(salida.Groups(2).Value, "\binserted\.", "", RegexOptions.IgnoreCase)
             Return sql & limite
         End Function
 

@@ -11,6 +11,7 @@ Public Class ConnabogTests
         Assert.True(c.Validar_NIF("12345678z"))
         Assert.False(c.Validar_NIF("12345678A"))
         Assert.False(c.Validar_NIF("123456Z"))
+        Assert.False(c.Validar_NIF(""))
     End Sub
 
     <Fact>

@@ -10,6 +10,17 @@ Public Class ConsultasTests
         Return Format(Now.AddDays(dias), "dd/MM/yyyy")
     End Function
 
+    ''' <summary>Runs the call as a program whose culture writes dates month first.</summary>
+    Private Shared Function EnIngles(Of T)(ByVal llamada As Func(Of T)) As T
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Return llamada()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Function
+
     <Fact>
     Public Sub Registro_da_numeros_consecutivos_y_registra_parametros()
         Dim clave As String = "registroprueba" & Year(Now)
@@ -20,6 +31,9 @@ Public Class ConsultasTests
         Dim fila As DataRow = c.CreateDataSet("SELECT valor, bloqueado FROM REGES.dbo.Parametros WHERE clave = '" & clave & "'").Tables(0).Rows(0)
         Assert.Equal("43", fila("valor"))
         Assert.False(CBool(fila("bloqueado")))
+        ' The first number of a year whose counter row does not exist yet.
+        Assert.Equal(1L, r.getNumeroRegistro("registronuevo"))
+        Assert.Equal(2L, r.getNumeroRegistro("registronuevo"))
 
         r.registraParametro("parametro_registrado", "Registrado", "7", "int", False)
         Assert.Equal("7", CYROBEXProc.getParametro("parametro_registrado"))
@@ -58,6 +72,7 @@ Public Class ConsultasTests
     Public Sub Calendario_de_guardias_y_festivos()
         c.ExecSql("INSERT INTO FPARTIDO (codigo, numeroguar, numeroguardom) VALUES ('P1', 2, 5)")
         c.ExecSql("INSERT INTO FASISFESTIVOS (partido, fecha) VALUES ('P1', '08/12/2026')")
+        c.ExecSql("INSERT INTO FASISFESTIVOS (partido, fecha) VALUES ('P1', '25/12/2026')")
         Dim festivo As New Date(2026, 12, 8), sabado As New Date(2026, 12, 12, 17, 30, 0), laborable As New Date(2026, 12, 9)
         Assert.Equal(5, c.FECHAFES(festivo, "P1"))
         Assert.Equal(5, c.FECHAFES(sabado, "P1"))
@@ -66,6 +81,9 @@ Public Class ConsultasTests
         Assert.Equal("OK", c.FECHAFESok(festivo, "P1"))
         Assert.Equal("OK", c.FECHAFESok(sabado, "P1"))
         Assert.Equal("NO", c.FECHAFESok(laborable, "P1"))
+        Dim navidad As New Date(2026, 12, 25)
+        Assert.Equal(5, EnIngles(Function() c.FECHAFES(navidad, "P1")))
+        Assert.Equal("OK", EnIngles(Function() c.FECHAFESok(navidad, "P1")))
     End Sub
 
     <Fact>
@@ -80,6 +98,7 @@ Public Class ConsultasTests
         Assert.Equal(0, c.buscar("22222222J"))
         Assert.Equal(503, c.buscar("33333333P"))
         Assert.Equal(0, c.buscar("55555555K"))
+        Assert.Equal(503, EnIngles(Function() c.buscar("33333333P")))
         Assert.Equal(501, c.claveunica("2026000501"))
         Assert.Equal(0, c.claveunica("no existe"))
         Assert.Equal(501, c.imprimir(77))
@@ -102,6 +121,7 @@ Public Class ConsultasTests
         c.ExecSqlDeleg("INSERT INTO peticionesdeleg (idexp, idpeticioninfoAAPP, tiposolic, defendidonif, DEFENDIDODOMI) VALUES ('E1', 'AB12', 'JG', '44444444A', 'Calle Mayor 1')")
         c.ExecSqlDeleg("INSERT INTO peticionesdeleg (idexp, idpeticioninfoAAPP, tiposolic, defendidonif, DEFENDIDODOMI) VALUES ('E2', '', 'JG', '44444444A', '')")
         c.ExecSqlDeleg("INSERT INTO Tpetic (delegacion, ordenexp, ordenlistado) VALUES ('3', 10, 20)")
+        c.ExecSqlDeleg("INSERT INTO Tpetic (delegacion, ordenexp, ordenlistado) VALUES ('9', 0, 40)")
 
         Assert.Equal("3", c.acceso("44444444A"))
         Assert.Equal("Nulo", c.acceso("00000000T"))
@@ -117,6 +137,10 @@ Public Class ConsultasTests
         Assert.Equal("21", c.idexp("3", "LIS"))
         Assert.Equal("21", c.idexp("3", "LIS"))
         Assert.Equal(12, c.CreateDataSetDeleg("SELECT ordenexp FROM Tpetic WHERE delegacion = '3'").Tables(0).Rows(0)(0))
+        Assert.Equal("41", c.idexp("9", "LIS"))
+        ' Requests at the same time each get their own number.
+        Dim numeros As List(Of String) = Enumerable.Range(1, 8).AsParallel().WithDegreeOfParallelism(8).Select(Function(i) New connabog().idexp("9", "EXP")).ToList()
+        Assert.Equal(Enumerable.Range(1, 8).Select(Function(i) CStr(i)), numeros.OrderBy(Function(n) CInt(n)))
     End Sub
 
     <Fact>

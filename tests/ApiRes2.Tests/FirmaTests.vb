@@ -20,6 +20,7 @@ Public Class FirmaTests
     Public Sub Los_registros_se_firman_con_sello_de_tiempo()
         Entorno.CrearCertificado()
         For Each resultado As String In {Entrada(), Salida()}
+            Dim tipo As String = If(resultado.Contains("SALIDA"), "Salida", "Entrada")
             Assert.EndsWith("_F.pdf", resultado)
             Dim campos As AcroFields = New PdfReader(resultado.Replace("\", "/")).AcroFields
             Dim nombre As String = campos.GetSignatureNames().Cast(Of String)().Single()
@@ -28,7 +29,7 @@ Public Class FirmaTests
             Assert.NotNull(firma.TimeStampToken)
             Assert.True(firma.VerifyTimestampImprint())
             Dim diccionario As PdfDictionary = campos.GetSignatureDictionary(nombre)
-            Assert.Equal("Firma del sistema Registro E/S - Entrada ", diccionario.GetAsString(PdfName.Reason).ToUnicodeString())
+            Assert.Equal("Firma del sistema Registro E/S - " & tipo & " ", diccionario.GetAsString(PdfName.Reason).ToUnicodeString())
             Assert.Equal("Organización Ejemplo - Calle Ejemplo 1 - 00000 - CIUDAD ", diccionario.GetAsString(PdfName.Location).ToUnicodeString())
         Next
     End Sub

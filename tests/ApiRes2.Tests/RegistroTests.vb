@@ -76,4 +76,20 @@ Public Class RegistroTests
         Next
     End Sub
 
+    <Fact>
+    Public Sub Sin_la_fuente_del_sello_el_registro_da_un_error()
+        Dim fuente As String = Path.Combine(Entorno.Raiz, "sello/HELVETICA.TTF")
+        File.Move(fuente, fuente & ".apartada")
+        Try
+            Dim entrada As String = New APIRESICAC.RegistroEntrada().registrarPdfDoc(New RegistroEntradaFicha With {.Destino = "Secretaría"}, Entorno.Documento("pdf"), "Sin sello", 3, "Juzgado", "mgarcia")
+            Dim salida As String = New APIRESICAC.RegistroSalida().registrarsalida(New RegistroSalidaFicha With {.Destino = "Juzgado"}, Entorno.Documento("pdf"), "Sin sello", 3, "Colegio", "mgarcia")
+            For Each resultado As String In {entrada, salida}
+                Assert.StartsWith("Error - Se ha producido una excepción", resultado.Trim())
+                Assert.Contains("HELVETICA.TTF", resultado)
+            Next
+        Finally
+            File.Move(fuente & ".apartada", fuente)
+        End Try
+    End Sub
+
 End Class
