@@ -120,6 +120,7 @@ Public Class RegistroEntrada
             Finally
                 strConnection.Close()
                 strConnection.Open() 'realizamos una segunda conexion a la BBDD para asegurarnos que la ultima escritura esta syncronizada
+                strConnection.Close()
             End Try
 
             Dim strficheroentrada = ficherooriginal
@@ -717,7 +718,7 @@ Public Class RegistroEntrada
             pi.RedirectStandardOutput = True
             pi.UseShellExecute = False
             pi.CreateNoWindow = True
-            Process.Start(pi)
+            Process.Start(pi).WaitForExit()
 
             textoOCR = leerFichero(Path.GetFullPath(Path.GetTempPath() & ficheroNoUsado))
             insertarDocumento(codigoRegistro, textoOCR, My.Settings.ConnectionString)
@@ -755,7 +756,7 @@ Public Class RegistroEntrada
         Catch ex As Exception
             Dim strError As String = "Se ha producido una excepción: " & ex.Message
         Finally
-            comando.Dispose()
+            If comando IsNot Nothing Then comando.Dispose()
             conector.Close()
         End Try
     End Sub
@@ -777,9 +778,9 @@ Public Class RegistroEntrada
         End While
 
         Dim lector As StreamReader
-        lector = New StreamReader(nombreFichero, System.Text.Encoding.Default, True)
 
         If IO.File.Exists(nombreFichero) Then
+            lector = New StreamReader(nombreFichero, System.Text.Encoding.Default, True)
             While lector.Peek <> -1
                 Dim textofichero_x As String
                 textofichero_x = lector.ReadLine
@@ -992,10 +993,12 @@ Public Class RegistroEntrada
         Dim numeroRegistro As Long = 0
         Dim strError As String = ""
         Dim blnError As Integer = 0
+        Dim bloqueado As Boolean = False
 
         Try
             'bloquea y obtiene el numero de registro
             bloqueaNumeroRegistroEntrada(cadenaconexion)
+            bloqueado = True
 
             ' The key carries the current year, so each year counts from its own Parametros row.
             ' That row must already exist or no number is issued.
@@ -1024,8 +1027,8 @@ Public Class RegistroEntrada
             blnError = 1
         End Try
 
-        'desbloquear activo
-        desbloqueaNumeroRegistroEntrada(numeroRegistro, cadenaconexion)
+        'desbloquear activo, si se llegó a bloquear
+        If bloqueado Then desbloqueaNumeroRegistroEntrada(numeroRegistro, cadenaconexion)
 
         Return IIf(blnError = 0, numeroRegistro, strError)
     End Function
@@ -1033,7 +1036,8 @@ Public Class RegistroEntrada
     ''' <summary>
     ''' Acts as a lock on the yearly counter row. The UPDATE only matches while bloqueado = 0, so a
     ''' row count above zero means this caller has taken the lock. The loop retries with no pause
-    ''' and no limit until whoever holds the lock clears it.
+    ''' and no limit until whoever holds the lock clears it, and ends at once when the year's row
+    ''' does not exist. A failure is passed on to the caller, which then holds no lock.
     ''' </summary>
     Private Sub bloqueaNumeroRegistroEntrada(ByVal cadenaconexion As String)
         Dim bloqueado As Boolean = False
@@ -1042,25 +1046,28 @@ Public Class RegistroEntrada
             Dim connector As SqlConnection = New SqlConnection(cadenaconexion)
             connector.Open()
             Dim comando As SqlCommand = New SqlCommand(sql, connector)
-            While Not bloqueado
+            Dim existe As New SqlCommand("SELECT COUNT(*) FROM Parametros WHERE clave = @clave;", connector)
+            existe.Parameters.AddWithValue("@clave", "registroentrada" & Year(Now))
+            While Not bloqueado AndAlso existe.ExecuteScalar() > 0
                 bloqueado = (comando.ExecuteNonQuery() > 0)
             End While
             comando.Dispose()
             connector.Close()
         Catch ex As Exception
             Dim strError As String = "Se ha producido una excepción: " & ex.Message
+            Throw
         End Try
     End Sub
 
     ''' <summary>
     ''' Writes the new counter value and clears the lock in one statement. It only matches a row
-    ''' that is still locked. It runs on every path of getNumeroRegistroEntrada, so when the read
-    ''' failed, numeroRegistro is still 0 and that is the value written to valor.
+    ''' that is still locked. When the read failed, numeroRegistro is still 0 and the stored value
+    ''' is left as it is.
     ''' </summary>
     Private Function desbloqueaNumeroRegistroEntrada(ByVal numeroRegistro As Long, ByVal cadenaconexion As String) As Long
         Dim desbloqueado As Long = 0
         Try
-            Dim sql As String = "UPDATE Parametros SET valor = " & numeroRegistro & ", bloqueado = 0 WHERE clave = 'registroentrada" & Year(Now) & "' AND bloqueado = 1;"
+            Dim sql As String = "UPDATE Parametros SET valor = " & IIf(numeroRegistro = 0, "valor", numeroRegistro) & ", bloqueado = 0 WHERE clave = 'registroentrada" & Year(Now) & "' AND bloqueado = 1;"
             Dim connector As SqlConnection = New SqlConnection(cadenaconexion)
             connector.Open()
             Dim comando As SqlCommand = New SqlCommand(sql, connector)
@@ -1109,6 +1116,7 @@ Public Class RegistroEntrada
             End If
         Next
         doc.Close()
+        bitmap.Dispose()
         Return nombrepdf
     End Function
 
@@ -1129,6 +1137,8 @@ Public Class RegistroEntrada
 
         ' Se muestra la imagen
         xgr.DrawImage(xImage, 0, 0)
+        xgr.Dispose()
+        xImage.Dispose()
 
         ' Guardar el documento
         document.Save(nombrepdf)

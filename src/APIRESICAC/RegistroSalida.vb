@@ -51,8 +51,14 @@ Public Class RegistroSalida
         ' registra stores this token in the new row so that the row, and its Codigo, can be found
         ' again below.
         Dim strcontrol As String = controlAleatorio()
-        Dim lngNumRegistro As Long = getNumeroRegistrosalida(My.Settings.ConnectionString)
+        Dim lngNumRegistro As Long
+        Try
+            lngNumRegistro = getNumeroRegistrosalida(My.Settings.ConnectionString)
+        Catch ex As Exception
+            Return "Error - Se ha producido una excepción: " & ex.Message
+        End Try
         Dim strRegistro As String = registra(archivoOriginal, resumen, delegacion, remite, lngNumRegistro, strcontrol)
+        If strRegistro = "KO" Then Return "Error - No se ha podido obtener el Código de Registro"
         Dim bbddRes As New SqlConnection(My.Settings.ConnectionString)
         Dim intcodigo As Integer = 0
         ' A failed first Open is retried once after Close. A second failure is not caught here and
@@ -73,6 +79,8 @@ Public Class RegistroSalida
             lector.Read()
             intcodigo = lector.Item("codigo")
         End If
+        lector.Close()
+        bbddRes.Close()
 
         Dim origen As String = ficherooriginal
         Dim sourceTIFF As String = ficherooriginal
@@ -592,7 +600,7 @@ Public Class RegistroSalida
                 End If
                 'si dispone de código de expediente entonces lo enganchamos al expediente
                 'Enlazamos al expediente y pagina el cual es.
-                If salida.EXPNIE > 0 Then
+                If Len(salida.EXPNIE) > 0 Then
                     Dim cveUnica As Integer = objBBDD.claveunica(salida.EXPNIE)
                     ' From here on, usuario holds the Windows user name. The case-file entry
                     ' records that user and this machine, not the usuario argument.
@@ -640,10 +648,10 @@ Public Class RegistroSalida
         Dim usuario As String = System.Environment.UserName
         Dim sql As String = ""
         sql = "INSERT INTO reges.dbo.registrossalida (fecha,numeroExpediente,numeroRegistro,destino,destinatario"
-        ' The date is sent as text in the machine's short date format, so SQL Server must be able
-        ' to read that format. resumen has its single quotes doubled. strcontrol comes from
-        ' GetRandomFileName, which yields only letters and digits, so it needs no escaping.
-        sql += " ,clasedocumento,resumen,archivado,control,borrado) VALUES('" & Date.Now.ToShortDateString
+        ' The date is sent as yyyyMMdd text, which SQL Server reads the same whatever its language.
+        ' resumen has its single quotes doubled. strcontrol comes from GetRandomFileName, which
+        ' yields only letters and digits, so it needs no escaping.
+        sql += " ,clasedocumento,resumen,archivado,control,borrado) VALUES('" & Format(Date.Now, "yyyyMMdd")
         sql += "',0," & numeroregistro & ",'','','pdf','" & Replace(resumen, "'", "''") & "','"
         sql += " ','" & strcontrol & "',0)"
 
@@ -700,9 +708,11 @@ Public Class RegistroSalida
             comando.Parameters.AddWithValue("@clave", "registrosalida" & Year(Now))
             ' Spins with no pause until this call is the one that flips bloqueado from 0 to 1. The
             ' WHERE clause requires bloqueado = 0, so only one caller can win the flip, and the
-            ' counter is held by one registration at a time. The row for key registrosalida plus
-            ' the current year must exist for this loop to end.
-            While exito = False
+            ' counter is held by one registration at a time. Without the row for key registrosalida
+            ' plus the current year the loop ends at once, and the read reports it.
+            Dim existe As New SqlCommand("SELECT COUNT(*) FROM Parametros WHERE clave = @clave;", bd)
+            existe.Parameters.AddWithValue("@clave", "registrosalida" & Year(Now))
+            While exito = False AndAlso existe.ExecuteScalar() > 0
                 exito = (comando.ExecuteNonQuery > 0)
             End While
 
@@ -710,6 +720,7 @@ Public Class RegistroSalida
             bd.Close()
         Catch ex As Exception
             Dim mensaje As String = "Se ha producido una excepción: " & ex.Message
+            Throw
         End Try
     End Sub
     ''' <summary>
@@ -732,9 +743,11 @@ Public Class RegistroSalida
         Dim numeroRegistro As Long = 0
         Dim mensajeError As String = ""
         Dim marcaError As Integer = 0
+        Dim bloqueado As Boolean = False
 
         Try
             bloqueaNumeroRegistroSalida(cadenaconexion)
+            bloqueado = True
 
             Dim consulta As String = "SELECT valor FROM Parametros WHERE clave = @clave;"
             Dim bd As New SqlConnection(cadenaconexion)
@@ -760,21 +773,23 @@ Public Class RegistroSalida
             marcaError = 1
         End Try
 
-        ' Runs outside the Try, so the counter lock is released even when the read failed.
-        desbloqueaNumeroRegistroSalida(numeroRegistro, cadenaconexion)
+        ' Runs outside the Try, so the counter lock is released even when the read failed; not
+        ' when it was never taken.
+        If bloqueado Then desbloqueaNumeroRegistroSalida(numeroRegistro, cadenaconexion)
 
         getNumeroRegistrosalida = IIf(marcaError = 0, numeroRegistro, mensajeError)
     End Function
     ''' <summary>
     ''' Stores numeroRegistro as the new counter value and clears bloqueado in one statement.
-    ''' Because of the bloqueado = 1 condition, it only writes while the lock is held. It always
-    ''' returns 0, and errors are swallowed.
+    ''' Because of the bloqueado = 1 condition, it only writes while the lock is held. A
+    ''' numeroRegistro of 0 (the read failed) leaves the stored value as it is. It always returns 0,
+    ''' and errors are swallowed.
     ''' </summary>
     Private Function desbloqueaNumeroRegistroSalida(ByVal numeroRegistro As Long, ByVal cadenaconexion As String) As Long
         desbloqueaNumeroRegistroSalida = 0
 
         Try
-            Dim consulta As String = "UPDATE Parametros SET valor = @valor, bloqueado = 0 WHERE clave = @clave AND bloqueado = 1;"
+            Dim consulta As String = "UPDATE Parametros SET valor = " & IIf(numeroRegistro = 0, "valor", "@valor") & ", bloqueado = 0 WHERE clave = @clave AND bloqueado = 1;"
             Dim bd As New SqlConnection(cadenaconexion)
             bd.Open()
 
@@ -864,7 +879,7 @@ Public Class RegistroSalida
         Catch ex As Exception
             mensajeError = ex.Message
         Finally
-            command.Dispose()
+            If command IsNot Nothing Then command.Dispose()
             con.Close()
         End Try
     End Sub
@@ -883,9 +898,10 @@ Public Class RegistroSalida
             cont = cont + 1
         End While
 
-        Dim sr As New IO.StreamReader(nombreFichero, System.Text.Encoding.Default, True)
+        Dim sr As IO.StreamReader
 
         If IO.File.Exists(nombreFichero) Then
+            sr = New IO.StreamReader(nombreFichero, System.Text.Encoding.Default, True)
             'Read .TXT file.
             While sr.Peek <> -1
                 linea = sr.ReadLine()
@@ -1064,6 +1080,7 @@ Public Class RegistroSalida
 
         ' step 5: we close the document
         documento.Close()
+        mapaBits.Dispose()
         Return nombrepdf
     End Function
     ''' <summary>
@@ -1077,6 +1094,8 @@ Public Class RegistroSalida
         Dim miPagina As PdfSharp.Drawing.XGraphics = PdfSharp.Drawing.XGraphics.FromPdfPage(pdf.Pages(0))
         Dim miImagen As PdfSharp.Drawing.XImage = PdfSharp.Drawing.XImage.FromFile(imagen)
         miPagina.DrawImage(miImagen, 0, 0)
+        miPagina.Dispose()
+        miImagen.Dispose()
         pdf.Save(nombrepdf)
         pdf.Close()
         Return nombrepdf

@@ -25,6 +25,8 @@ Namespace SqlServer
         Public Overrides Function Invoke(ByVal args() As Object) As Object
             Dim fecha As Date
             If TypeOf args(0) Is String AndAlso Motor.LeerFecha(CStr(args(0)), fecha) Then Return Motor.TextoFecha(fecha)
+            ' yyyyMMdd text, which a datetime column's numeric affinity has turned into a number.
+            If Date.TryParseExact(Convert.ToString(args(0), CultureInfo.InvariantCulture), "yyyyMMdd", CultureInfo.InvariantCulture, DateTimeStyles.None, fecha) Then Return Motor.TextoFecha(fecha)
             Return args(0)
         End Function
     End Class

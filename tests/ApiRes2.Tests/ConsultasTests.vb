@@ -9,18 +9,6 @@ Public Class ConsultasTests
     Private Shared Function Dia(ByVal dias As Integer) As String
         Return Format(Now.AddDays(dias), "dd/MM/yyyy")
     End Function
-
-    ''' <summary>Runs the call as a program whose culture writes dates month first.</summary>
-    Private Shared Function EnIngles(Of T)(ByVal llamada As Func(Of T)) As T
-        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
-        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
-        Try
-            Return llamada()
-        Finally
-            Threading.Thread.CurrentThread.CurrentCulture = cultura
-        End Try
-    End Function
-
     <Fact>
     Public Sub Registro_da_numeros_consecutivos_y_registra_parametros()
         Dim clave As String = "registroprueba" & Year(Now)
@@ -82,8 +70,8 @@ Public Class ConsultasTests
         Assert.Equal("OK", c.FECHAFESok(sabado, "P1"))
         Assert.Equal("NO", c.FECHAFESok(laborable, "P1"))
         Dim navidad As New Date(2026, 12, 25)
-        Assert.Equal(5, EnIngles(Function() c.FECHAFES(navidad, "P1")))
-        Assert.Equal("OK", EnIngles(Function() c.FECHAFESok(navidad, "P1")))
+        Assert.Equal(5, Entorno.EnIngles(Function() c.FECHAFES(navidad, "P1")))
+        Assert.Equal("OK", Entorno.EnIngles(Function() c.FECHAFESok(navidad, "P1")))
     End Sub
 
     <Fact>
@@ -98,7 +86,7 @@ Public Class ConsultasTests
         Assert.Equal(0, c.buscar("22222222J"))
         Assert.Equal(503, c.buscar("33333333P"))
         Assert.Equal(0, c.buscar("55555555K"))
-        Assert.Equal(503, EnIngles(Function() c.buscar("33333333P")))
+        Assert.Equal(503, Entorno.EnIngles(Function() c.buscar("33333333P")))
         Assert.Equal(501, c.claveunica("2026000501"))
         Assert.Equal(0, c.claveunica("no existe"))
         Assert.Equal(501, c.imprimir(77))

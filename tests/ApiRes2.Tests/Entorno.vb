@@ -67,6 +67,17 @@ Friend Module Entorno
         Next
     End Sub
 
+    ''' <summary>Runs the call as a program whose culture writes dates month first.</summary>
+    Public Function EnIngles(Of T)(ByVal llamada As Func(Of T)) As T
+        Dim cultura As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("en-US")
+        Try
+            Return llamada()
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = cultura
+        End Try
+    End Function
+
     Public Function Contador(ByVal clave As String) As Integer
         Return CInt(New connabog().CreateDataSet("SELECT valor FROM REGES.dbo.Parametros WHERE clave = '" & clave & Year(Now) & "'").Tables(0).Rows(0)(0))
     End Function

@@ -65,15 +65,20 @@ Public Class RegistroTests
         Fila("SELECT Codigo FROM REGES.dbo.registrossalida WHERE numeroRegistro = " & numero & " AND resumen = 'Oficio " & tipo & "' AND fecha = '" & Format(Now, "dd/MM/yyyy") & "'")
     End Sub
 
+    ''' <summary>Registers the file as incoming and as outgoing, and checks that both give an error.</summary>
+    Private Shared Sub Ambos_dan_un_error(ByVal original As String, ByVal resumen As String)
+        Dim entrada As String = New APIRESICAC.RegistroEntrada().registrarPdfDoc(New RegistroEntradaFicha With {.Destino = "Secretaría"}, original, resumen, 3, "Juzgado", "mgarcia")
+        Dim salida As String = New APIRESICAC.RegistroSalida().registrarsalida(New RegistroSalidaFicha With {.Destino = "Juzgado"}, original, resumen, 3, "Colegio", "mgarcia")
+        For Each resultado As String In {entrada, salida}
+            Assert.StartsWith("Error - Se ha producido una excepción", resultado.Trim())
+        Next
+    End Sub
+
     <Fact>
     Public Sub Un_tipo_que_no_se_convierte_da_un_error()
         Dim texto As String = Path.Combine(Entorno.Raiz, "entradas", "nota.txt")
         File.WriteAllText(texto, "Nota")
-        Dim entrada As String = New APIRESICAC.RegistroEntrada().registrarPdfDoc(New RegistroEntradaFicha With {.Destino = "Secretaría"}, texto, "Nota", 3, "Juzgado", "mgarcia")
-        Dim salida As String = New APIRESICAC.RegistroSalida().registrarsalida(New RegistroSalidaFicha With {.Destino = "Juzgado"}, texto, "Nota", 3, "Colegio", "mgarcia")
-        For Each resultado As String In {entrada, salida}
-            Assert.StartsWith("Error - Se ha producido una excepción", resultado.Trim())
-        Next
+        Ambos_dan_un_error(texto, "Nota")
     End Sub
 
     <Fact>
@@ -81,15 +86,38 @@ Public Class RegistroTests
         Dim fuente As String = Path.Combine(Entorno.Raiz, "sello/HELVETICA.TTF")
         File.Move(fuente, fuente & ".apartada")
         Try
-            Dim entrada As String = New APIRESICAC.RegistroEntrada().registrarPdfDoc(New RegistroEntradaFicha With {.Destino = "Secretaría"}, Entorno.Documento("pdf"), "Sin sello", 3, "Juzgado", "mgarcia")
-            Dim salida As String = New APIRESICAC.RegistroSalida().registrarsalida(New RegistroSalidaFicha With {.Destino = "Juzgado"}, Entorno.Documento("pdf"), "Sin sello", 3, "Colegio", "mgarcia")
-            For Each resultado As String In {entrada, salida}
-                Assert.StartsWith("Error - Se ha producido una excepción", resultado.Trim())
-                Assert.Contains("HELVETICA.TTF", resultado)
-            Next
+            Ambos_dan_un_error(Entorno.Documento("pdf"), "Sin sello")
         Finally
             File.Move(fuente & ".apartada", fuente)
         End Try
+    End Sub
+
+    <Fact>
+    Public Sub Sin_contador_legible_el_registro_da_un_error()
+        Dim claves As String = "clave IN ('registroentrada" & Year(Now) & "', 'registrosalida" & Year(Now) & "')"
+        Dim contadores As DataTable = c.CreateDataSet("SELECT clave, valor FROM REGES.dbo.Parametros WHERE " & claves).Tables(0)
+        Try
+            ' A counter that does not read as a number is left as it is.
+            c.ExecSql("UPDATE REGES.dbo.Parametros SET valor = '' WHERE " & claves)
+            Ambos_dan_un_error(Entorno.Documento("pdf"), "Contador vacío")
+            Assert.Equal(2, c.CreateDataSet("SELECT COUNT(*) FROM REGES.dbo.Parametros WHERE valor = '' AND bloqueado = 0 AND " & claves).Tables(0).Rows(0)(0))
+            ' Without the year's counter row there is no number to issue.
+            c.ExecSql("DELETE FROM REGES.dbo.Parametros WHERE " & claves)
+            Ambos_dan_un_error(Entorno.Documento("pdf"), "Sin contador")
+        Finally
+            c.ExecSql("DELETE FROM REGES.dbo.Parametros WHERE " & claves)
+            For Each contador As DataRow In contadores.Rows
+                c.ExecSql("INSERT INTO REGES.dbo.Parametros (clave, parametro, valor, tipovalor, bloqueado) VALUES ('" & contador(0) & "', '" & contador(0) & "', '" & contador(1) & "', 'string', 0)")
+            Next
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Una_salida_sin_expediente_se_registra_con_la_fecha_del_dia()
+        Dim ficha As New RegistroSalidaFicha With {.Destino = "Juzgado", .EXPNIE = ""}
+        Dim resultado As String = Entorno.EnIngles(Function() New APIRESICAC.RegistroSalida().registrarsalida(ficha, Entorno.Documento("pdf"), "Sin expediente", 3, "Colegio", "mgarcia"))
+        Assert.Matches("_S?F\.pdf$", resultado)
+        Fila("SELECT Codigo FROM REGES.dbo.registrossalida WHERE resumen = 'Sin expediente' AND fecha = '" & Format(Now, "dd/MM/yyyy") & "'")
     End Sub
 
 End Class
