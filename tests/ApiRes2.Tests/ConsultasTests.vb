@@ -9,6 +9,7 @@ Public Class ConsultasTests
     Private Shared Function Dia(ByVal dias As Integer) As String
         Return Format(Now.AddDays(dias), "dd/MM/yyyy")
     End Function
+
     <Fact>
     Public Sub Registro_da_numeros_consecutivos_y_registra_parametros()
         Dim clave As String = "registroprueba" & Year(Now)
