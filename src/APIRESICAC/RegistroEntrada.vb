@@ -27,43 +27,26 @@ Public Class RegistroEntrada
         Dim totreintentos As Integer = 0
         'registros conn=abog
         Dim icb As connabog = New connabog
-        Dim wscertficado As Registro = New Registro
 
-        Dim strConnection As New SqlClient.SqlConnection(My.Settings.ConnectionString)
+        Dim conexion As New SqlClient.SqlConnection(My.Settings.ConnectionString)
         'conexiones a las bases de datos TECNICO E ICA
-        Dim str As String = ""
-        Dim fecharesetearcontadorregistros As String
-        Dim anio As String
         Dim nombrefichero As String
         Dim codigoregistro As Integer = 0
         Dim anioActual As String = Year(Now)
         Dim dataset As DataSet
         Dim carpetaraiz As String
-        Dim status As String
-        'WS Ventanilla (REDABOGACIA)
-
-        Dim idCliente
-        Dim token
-
         Dim nombreescaneado As String
 
-        'nombre fichero tras el sellado
-        Dim nombrefsellada As String
-
-        ' Variable para guardar el último error
-        Dim returnValue
-        Dim bFileExist As Boolean
-        Dim ventanilla
         Dim sqlCmd As SqlClient.SqlCommand = Nothing
 
 
         ' Any exception from here returns the error text. Files already copied and rows already
         ' inserted are left as they are.
         Try
-            Dim oFile1 As FileInfo = New FileInfo(ficherooriginal)
+            Dim oFile As FileInfo = New FileInfo(ficherooriginal)
 
-            Dim sSQL1 = "SELECT [CarpetaRaiz],[RutaCertificado],[ClaveCertificado],[salt],[borrado] FROM [REGES].[dbo].[General]"
-            dataset = icb.CreateDataSet(sSQL1)
+            Dim sSQL = "SELECT [CarpetaRaiz],[RutaCertificado],[ClaveCertificado],[salt],[borrado] FROM [REGES].[dbo].[General]"
+            dataset = icb.CreateDataSet(sSQL)
 
             ' First column of the first row is CarpetaRaiz. An empty General table throws here and
             ' the outer catch returns the error text.
@@ -90,12 +73,12 @@ Public Class RegistroEntrada
 
                 ' The returned text is not checked. A failed insert shows up below as no row for
                 ' this control value.
-                Dim stro = registra(entrada, ficherooriginal, numeroregistro, control)
+                registra(entrada, ficherooriginal, numeroregistro, control)
 
-                strConnection = New SqlClient.SqlConnection(My.Settings.resConnectionString)
+                conexion = New SqlClient.SqlConnection(My.Settings.resConnectionString)
                 'conexiones a las bases de datos TECNICO E ICA
-                strConnection.Open()
-                Dim cmd As New SqlClient.SqlCommand("SELECT Codigo FROM RegistrosEntrada WHERE control = @control", strConnection)
+                conexion.Open()
+                Dim cmd As New SqlClient.SqlCommand("SELECT Codigo FROM RegistrosEntrada WHERE control = @control", conexion)
                 cmd.Parameters.AddWithValue("@control", control)
                 Dim dr As SqlClient.SqlDataReader
                 dr = cmd.ExecuteReader()
@@ -118,15 +101,13 @@ Public Class RegistroEntrada
                 strError = "Se ha producido una excepción: " & ex.Message
                 blnError = 1
             Finally
-                strConnection.Close()
-                strConnection.Open() 'realizamos una segunda conexion a la BBDD para asegurarnos que la ultima escritura esta syncronizada
-                strConnection.Close()
+                conexion.Close()
+                conexion.Open() 'realizamos una segunda conexion a la BBDD para asegurarnos que la ultima escritura esta syncronizada
+                conexion.Close()
             End Try
 
             Dim strficheroentrada = ficherooriginal
-            Dim strficherosalida = ficherooriginal
             Dim titulopdf = Format(Now, "yyyyMMddHHmmss")
-            Dim year1 As String = Year(Now)
 
             'nombrefichero que grabaremos en el modulo de registro de entrada
             nombreescaneado = titulopdf & "-codre" & codigoregistro & "-numre" & numeroregistro & ".pdf"
@@ -134,22 +115,21 @@ Public Class RegistroEntrada
 
             Dim strrutatmp = strruta & titulopdf & "-codre" & codigoregistro & "-numre" & numeroregistro & "_tmp.pdf"
 
-            Dim proc1 As CYROBEXProc = New CYROBEXProc
-            Dim fechacaptura = proc1.fechaiso()
+            Dim fechacaptura = proc.fechaiso()
             'Obtenemos el año actual
 
             anioActual = Year(Now)
 
             'Cpasamos el fichero al directorio Doc del registro de entrada
 
-            If System.IO.File.Exists(oFile1.FullName) Then
+            If System.IO.File.Exists(oFile.FullName) Then
                 'Si es de tipo .docx ó .doc lo subimos tras convertirlo a pdf
                 If System.IO.Path.GetExtension(strficheroentrada).ToUpper = ".DOCX" Or System.IO.Path.GetExtension(strficheroentrada).ToUpper = ".DOC" Then
 
                     ' The Word original is kept under documentos\ with its own extension. The PDF
                     ' is converted from the source path, not from this copy. File.Copy throws if
                     ' the target exists, so the timestamp plus numbers must keep names distinct.
-                    System.IO.File.Copy(oFile1.FullName, strrutasca & "documentos\" & titulopdf & "-codre" & codigoregistro & "-numre" & numeroregistro & System.IO.Path.GetExtension(strficheroentrada))
+                    System.IO.File.Copy(oFile.FullName, strrutasca & "documentos\" & titulopdf & "-codre" & codigoregistro & "-numre" & numeroregistro & System.IO.Path.GetExtension(strficheroentrada))
                     ' Each wait loop polls every 500 ms and pumps window messages with DoEvents so
                     ' the form stays responsive. None has an upper bound, so a file that never
                     ' appears blocks here for good.
@@ -228,11 +208,10 @@ Public Class RegistroEntrada
 
             Else
                 '1-.  Sellamos el documento y actualizamos la propiedad del documento
-                Dim proc2 As CYROBEXProc = New CYROBEXProc
                 ' Reads the copy in the register folder, uses strrutatmp as a working file and
                 ' writes the stamped result to the _F name. The numeric arguments are passed
                 ' through as they stand.
-                proc2.selloRegistro(strruta & nombreescaneado, strrutatmp, numeroregistro, "entrada", strruta & nombrefichero, usuario, Nothing, 14.0F, Nothing, 100.0F, 0.0F)
+                proc.selloRegistro(strruta & nombreescaneado, strrutatmp, numeroregistro, "entrada", strruta & nombrefichero, usuario, Nothing, 14.0F, Nothing, 100.0F, 0.0F)
 
             End If
 
@@ -254,7 +233,7 @@ Public Class RegistroEntrada
 
 
             End If
-            entrada.Anio = year1
+            entrada.Anio = anioActual
             entrada.NumeroRegistro = numeroregistro
             fichero = New IO.FileInfo(strruta & nombrefichero)
 
@@ -282,9 +261,9 @@ Public Class RegistroEntrada
 
             ' After a successful move the working file is already gone, and File.Delete does not
             ' throw for a missing file.
-            System.IO.File.Delete(strrutatmp.ToString)
+            System.IO.File.Delete(strrutatmp)
 
-            entrada.Anio = year1
+            entrada.Anio = anioActual
 
             entrada.NumeroRegistro = numeroregistro
             entrada.Fecha = System.DateTime.Now.Date
@@ -462,7 +441,7 @@ Public Class RegistroEntrada
 
                 ' The command is only built here. It runs in the next Try, which opens this
                 ' connection itself.
-                strConnection = New SqlConnection(My.Settings.resConnectionString)
+                conexion = New SqlConnection(My.Settings.resConnectionString)
                 Dim sql As String = " INSERT INTO REGES.[dbo].[RegistroEntradaFicha] ([NumeroRegistro],[FechaCaptura],[OficinaEnt],[DepEnt],[TipoDocumento],[Origen],[EstadoElv]"
                 sql = sql & ",[Seguridad],[TipoOrigen],[TipoFichero],[TipoRemitente],[Destino],[Ncoleg],[DNI],[NEXPNIE],[ApeNom],[OrganoEnt],[NombreOrgano]"
                 sql = sql & ",[Fecha],[Fichero],[Resumen],[Anio],[ProgEntrada],[USER_REG])"
@@ -471,81 +450,81 @@ Public Class RegistroEntrada
                 sql = sql & "@NEXPNIE,@ApeNom,@OrganoEnt,@NombreOrgano,@Fecha,@Fichero,@Resumen,"
                 sql = sql & "@Anio,@ProgEntrada,@USER_REG)"
 
-                sqlCmd = New SqlClient.SqlCommand(sql, strConnection)
+                sqlCmd = New SqlClient.SqlCommand(sql, conexion)
                 sqlCmd.CommandType = CommandType.Text
 
-                Dim parameterNumeroregistro = sqlCmd.Parameters.AddWithValue("@NumeroRegistro", numeroregistro)
+                sqlCmd.Parameters.AddWithValue("@NumeroRegistro", numeroregistro)
 
                 Try
-                    Dim parameterFechaCaptura = sqlCmd.Parameters.AddWithValue("@FechaCaptura", fechacaptura)
+                    sqlCmd.Parameters.AddWithValue("@FechaCaptura", fechacaptura)
                 Catch ex As Exception
-                    Dim parameterFechaCaptura = sqlCmd.Parameters.AddWithValue("@FechaCaptura", fechacaptura)
+                    sqlCmd.Parameters.AddWithValue("@FechaCaptura", fechacaptura)
                 End Try
                 Try
-                    Dim parameterOficinaEnt = sqlCmd.Parameters.AddWithValue("@OficinaEnt", OficinaEnt)
+                    sqlCmd.Parameters.AddWithValue("@OficinaEnt", OficinaEnt)
                 Catch ex As Exception
-                    Dim parameterOficinaEnt = sqlCmd.Parameters.AddWithValue("@OficinaEnt", 0)
+                    sqlCmd.Parameters.AddWithValue("@OficinaEnt", 0)
                 End Try
                 Try
-                    Dim parameterDepEnt = sqlCmd.Parameters.AddWithValue("@DepEnt", DepEnt)
+                    sqlCmd.Parameters.AddWithValue("@DepEnt", DepEnt)
                 Catch ex As Exception
-                    Dim parameterDepEnt = sqlCmd.Parameters.AddWithValue("@DepEnt", 0)
+                    sqlCmd.Parameters.AddWithValue("@DepEnt", 0)
                 End Try
                 Try
-                    Dim parameterTipoDocumento = sqlCmd.Parameters.AddWithValue("@TipoDocumento", TipoDocumento)
+                    sqlCmd.Parameters.AddWithValue("@TipoDocumento", TipoDocumento)
                 Catch ex As Exception
-                    Dim parameterTipoDocumento = sqlCmd.Parameters.AddWithValue("@TipoDocumento", 0)
+                    sqlCmd.Parameters.AddWithValue("@TipoDocumento", 0)
                 End Try
                 Try
-                    Dim parameterOrigen = sqlCmd.Parameters.AddWithValue("@Origen", Origen)
+                    sqlCmd.Parameters.AddWithValue("@Origen", Origen)
                 Catch ex As Exception
-                    Dim parameterOrigen = sqlCmd.Parameters.AddWithValue("@Origen", 0)
+                    sqlCmd.Parameters.AddWithValue("@Origen", 0)
                 End Try
                 Try
-                    Dim parameterEstadoElv = sqlCmd.Parameters.AddWithValue("@EstadoElv", EstadoElv)
+                    sqlCmd.Parameters.AddWithValue("@EstadoElv", EstadoElv)
                 Catch ex As Exception
-                    Dim parameterEstadoElv = sqlCmd.Parameters.AddWithValue("@EstadoElv", 2004)
+                    sqlCmd.Parameters.AddWithValue("@EstadoElv", 2004)
                 End Try
                 Try
-                    Dim parameterSeguridad = sqlCmd.Parameters.AddWithValue("@Seguridad", Seguridad)
+                    sqlCmd.Parameters.AddWithValue("@Seguridad", Seguridad)
                 Catch ex As Exception
-                    Dim parameterSeguridad = sqlCmd.Parameters.AddWithValue("@Seguridad", 3)
+                    sqlCmd.Parameters.AddWithValue("@Seguridad", 3)
                 End Try
                 Try
-                    Dim parameterTipoOrigen = sqlCmd.Parameters.AddWithValue("@TipoOrigen", TipoOrigen)
+                    sqlCmd.Parameters.AddWithValue("@TipoOrigen", TipoOrigen)
                 Catch ex As Exception
-                    Dim parameterTipoOrigen = sqlCmd.Parameters.AddWithValue("@TipoOrigen", 1)
+                    sqlCmd.Parameters.AddWithValue("@TipoOrigen", 1)
                 End Try
                 Try
-                    Dim parameterTipoFichero = sqlCmd.Parameters.AddWithValue("@TipoFichero", TipoFichero)
+                    sqlCmd.Parameters.AddWithValue("@TipoFichero", TipoFichero)
                 Catch ex As Exception
-                    Dim parameterTipoFichero = sqlCmd.Parameters.AddWithValue("@TipoFichero", 1)
+                    sqlCmd.Parameters.AddWithValue("@TipoFichero", 1)
                 End Try
                 Try
-                    Dim parameterTipoRemitente = sqlCmd.Parameters.AddWithValue("@TipoRemitente", TipoRemitente)
+                    sqlCmd.Parameters.AddWithValue("@TipoRemitente", TipoRemitente)
                 Catch ex As Exception
-                    Dim parameterTipoRemitente = sqlCmd.Parameters.AddWithValue("@TipoRemitente", 1)
+                    sqlCmd.Parameters.AddWithValue("@TipoRemitente", 1)
                 End Try
-                Dim parameterDestino = sqlCmd.Parameters.AddWithValue("@Destino", destino)
-                Dim parameterNcoleg = sqlCmd.Parameters.AddWithValue("@Ncoleg", ncoleg)
-                Dim parameterDNI = sqlCmd.Parameters.AddWithValue("@DNI", DNI)
-                Dim parameterNEXPNIE = sqlCmd.Parameters.AddWithValue("@NEXPNIE", nexpnie)
-                Dim parameterApeNom = sqlCmd.Parameters.AddWithValue("@ApeNom", ApeNom)
-                Dim parameterOrganoEnt = sqlCmd.Parameters.AddWithValue("@OrganoEnt", OrganoEnt)
-                Dim parameterNombreOrgano = sqlCmd.Parameters.AddWithValue("@NombreOrgano", nombreOrgano)
-                Dim parameterFecha = sqlCmd.Parameters.AddWithValue("@Fecha", fecha)
+                sqlCmd.Parameters.AddWithValue("@Destino", destino)
+                sqlCmd.Parameters.AddWithValue("@Ncoleg", ncoleg)
+                sqlCmd.Parameters.AddWithValue("@DNI", DNI)
+                sqlCmd.Parameters.AddWithValue("@NEXPNIE", nexpnie)
+                sqlCmd.Parameters.AddWithValue("@ApeNom", ApeNom)
+                sqlCmd.Parameters.AddWithValue("@OrganoEnt", OrganoEnt)
+                sqlCmd.Parameters.AddWithValue("@NombreOrgano", nombreOrgano)
+                sqlCmd.Parameters.AddWithValue("@Fecha", fecha)
                 ' The prefix is matched literally, including the current year and three
                 ' backslashes, since VB strings have no escapes. A path without that exact text is
                 ' stored unchanged.
                 nombrefichero = Replace(nombrefichero, "\\nas.example\Registro\DATA\registros" & Date.Now.Year & "\entrada\\\", "\\")
-                Dim parameterFichero = sqlCmd.Parameters.AddWithValue("@Fichero", nombrefichero)
-                Dim parameterResumen = sqlCmd.Parameters.AddWithValue("@Resumen", resumen)
-                Dim parameterAnio = sqlCmd.Parameters.AddWithValue("@Anio", year1)
-                Dim parameterProgEntrada = sqlCmd.Parameters.AddWithValue("@ProgEntrada", progentrada)
-                Dim parameterUSER_REG = sqlCmd.Parameters.AddWithValue("@USER_REG", user_reg)
+                sqlCmd.Parameters.AddWithValue("@Fichero", nombrefichero)
+                sqlCmd.Parameters.AddWithValue("@Resumen", resumen)
+                sqlCmd.Parameters.AddWithValue("@Anio", anioActual)
+                sqlCmd.Parameters.AddWithValue("@ProgEntrada", progentrada)
+                sqlCmd.Parameters.AddWithValue("@USER_REG", user_reg)
 
                 'Grabamos la información en la BD
-                strConnection.Close()
+                conexion.Close()
 
 
             Catch ex As Exception
@@ -557,10 +536,9 @@ Public Class RegistroEntrada
             ' the files stay on disk.
             Try
 
-                strConnection.Open()
+                conexion.Open()
                 sqlCmd.ExecuteNonQuery()
-                strConnection.Close()
-                status = "OK"
+                conexion.Close()
             Catch exception1 As Exception
                 strError = strError & " - Error añadiendo " & exception1.ToString
             End Try
@@ -681,8 +659,8 @@ Public Class RegistroEntrada
         Dim cmd As New SqlCommand("BusquedaParametros", con)
         cmd.CommandType = CommandType.StoredProcedure
 
-        Dim parametroUsuario As SqlParameter = cmd.Parameters.Add("@clave", SqlDbType.VarChar, 50)
-        parametroUsuario.Value = clave
+        Dim parametroClave As SqlParameter = cmd.Parameters.Add("@clave", SqlDbType.VarChar, 50)
+        parametroClave.Value = clave
         Dim dr As SqlDataReader
 
         Try
@@ -712,7 +690,7 @@ Public Class RegistroEntrada
 
             ' The stored folder must end with a backslash, because the executable name is appended
             ' directly.
-            pi.FileName = Path.GetFullPath(getParametro("rutapdftotext") & Convert.ToString("pdftotext.exe"))
+            pi.FileName = Path.GetFullPath(getParametro("rutapdftotext") & "pdftotext.exe")
             pi.Arguments = """" & Path.GetFullPath(nombrefichero) & """ """ & Path.GetFullPath(Path.GetTempPath() & ficheroNoUsado) & """"
             pi.RedirectStandardError = True
             pi.RedirectStandardOutput = True
@@ -782,9 +760,9 @@ Public Class RegistroEntrada
         If IO.File.Exists(nombreFichero) Then
             lector = New StreamReader(nombreFichero, System.Text.Encoding.Default, True)
             While lector.Peek <> -1
-                Dim textofichero_x As String
-                textofichero_x = lector.ReadLine
-                If Not String.IsNullOrEmpty(textofichero_x) Then textoFichero = textoFichero & textofichero_x
+                Dim linea As String
+                linea = lector.ReadLine
+                If Not String.IsNullOrEmpty(linea) Then textoFichero = textoFichero & linea
             End While
 
             lector.Close()
@@ -804,7 +782,7 @@ Public Class RegistroEntrada
         Dim nombreFichero As String = ""
         Dim contador = 1
         Do
-            nombreFichero = nombreFichero & Path.GetRandomFileName().Replace(".", "").ToString()
+            nombreFichero = nombreFichero & Path.GetRandomFileName().Replace(".", "")
             contador = contador + 1
         Loop While contador <= 3
         Return nombreFichero
@@ -814,7 +792,7 @@ Public Class RegistroEntrada
         Dim nombreFichero As String = ""
         Dim contador = 1
         Do
-            nombreFichero = nombreFichero & Path.GetRandomFileName().Replace(".", "").ToString()
+            nombreFichero = nombreFichero & Path.GetRandomFileName().Replace(".", "")
             contador = contador + 1
         Loop While contador <= 3
         Return nombreFichero
@@ -904,7 +882,7 @@ Public Class RegistroEntrada
                 resumenDocumento = "Registro API"
             End Try
 
-            Dim registrocmd As New SqlClient.SqlCommand()
+            Dim registrocmd As SqlClient.SqlCommand
             Dim registroconn As SqlClient.SqlConnection
             registroconn = New SqlClient.SqlConnection(My.Settings.resConnectionString)
 
@@ -918,17 +896,17 @@ Public Class RegistroEntrada
 
             registrocmd.CommandType = CommandType.Text
 
-            Dim parameter1 = registrocmd.Parameters.AddWithValue("@codigoDepartamento", codigoDepartamento)
+            registrocmd.Parameters.AddWithValue("@codigoDepartamento", codigoDepartamento)
             ' fecha is the time of registration. The document date comes from FechaCaptura.
-            Dim parameter2 = registrocmd.Parameters.AddWithValue("@fecha", fecha)
-            Dim parameter3 = registrocmd.Parameters.AddWithValue("@numeroExpediente", numeroExpediente)
-            Dim parameter4 = registrocmd.Parameters.AddWithValue("@numeroRegistro", numeroregistro)
-            Dim parameter5 = registrocmd.Parameters.AddWithValue("@procedencia", procedencia)
-            Dim parameter6 = registrocmd.Parameters.AddWithValue("@remite", remite)
-            Dim parameter7 = registrocmd.Parameters.AddWithValue("@fechaDocumento", fechaDocumento)
-            Dim parameter8 = registrocmd.Parameters.AddWithValue("@resumenDocumento", resumenDocumento)
-            Dim parameter9 = registrocmd.Parameters.AddWithValue("@control", codigoregistro)
-            Dim parameter10 = registrocmd.Parameters.AddWithValue("@borrado", 0)
+            registrocmd.Parameters.AddWithValue("@fecha", fecha)
+            registrocmd.Parameters.AddWithValue("@numeroExpediente", numeroExpediente)
+            registrocmd.Parameters.AddWithValue("@numeroRegistro", numeroregistro)
+            registrocmd.Parameters.AddWithValue("@procedencia", procedencia)
+            registrocmd.Parameters.AddWithValue("@remite", remite)
+            registrocmd.Parameters.AddWithValue("@fechaDocumento", fechaDocumento)
+            registrocmd.Parameters.AddWithValue("@resumenDocumento", resumenDocumento)
+            registrocmd.Parameters.AddWithValue("@control", codigoregistro)
+            registrocmd.Parameters.AddWithValue("@borrado", 0)
 
 
             registroconn.Close()
@@ -1008,11 +986,11 @@ Public Class RegistroEntrada
             connectorOBT.Open()
             Dim comandoOBT As SqlCommand = New SqlCommand(sql, connectorOBT)
 
-            Dim archivoRow As SqlDataReader
-            archivoRow = comandoOBT.ExecuteReader()
-            If archivoRow.HasRows Then
-                archivoRow.Read()
-                numeroRegistro = archivoRow(0) + 1
+            Dim lector As SqlDataReader
+            lector = comandoOBT.ExecuteReader()
+            If lector.HasRows Then
+                lector.Read()
+                numeroRegistro = lector(0) + 1
             Else
                 strError = "No se puede obtener un número de registro"
                 blnError = 1
@@ -1020,7 +998,7 @@ Public Class RegistroEntrada
 
             comandoOBT.Dispose()
             connectorOBT.Close()
-            archivoRow.Close()
+            lector.Close()
 
         Catch ex As Exception
             strError = "Se ha producido una excepción: " & ex.Message
