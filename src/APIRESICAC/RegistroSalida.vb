@@ -26,16 +26,16 @@ Public Class RegistroSalida
         Dim marcaerror As Integer = 0
         Dim objBBDD As New ApiRes_2.connabog
         Dim sql As String = ""
-        Dim resTUR_SS, resTURSSError As String
+        Dim carpetaRaiz, erroresRegistro As String
         Try
             ' Row 0, column 0 is CarpetaRaiz, which replaces the R: drive in the paths read below.
-            ' If this read fails, resTURSSError is set, and the method returns that text instead
+            ' If this read fails, erroresRegistro is set, and the method returns that text instead
             ' of the file path even when the document is stored.
             sql = "SELECT [CarpetaRaiz],[RutaCertificado],[ClaveCertificado],[salt],[borrado] FROM [REGES].[dbo].[General]"
             Dim dts As DataSet = objBBDD.CreateDataSet(sql)
-            resTUR_SS = dts.Tables(0).Rows(0).Item(0)
+            carpetaRaiz = dts.Tables(0).Rows(0).Item(0)
         Catch ex As Exception
-            resTURSSError = "Error - acceos a BBDD"
+            erroresRegistro = "Error - acceos a BBDD"
         End Try
         Dim archivoOriginal As New System.IO.FileInfo(ficherooriginal)
         ' Keys carry the current four-digit year, so each year has its own folder parameters.
@@ -45,8 +45,8 @@ Public Class RegistroSalida
         Dim rutaoriginalessalida As String = getParametro("rutaoriginalessalida" + Year(Now).ToString, My.Settings.ConnectionString).ToUpper
         Dim rutaregistrossalida As String = getParametro("rutaregistrossalida" + Year(Now).ToString, My.Settings.ConnectionString).ToUpper
         'si la versión es la productiva obtenemos la ruta productiva.
-        rutaoriginalessalida = rutaoriginalessalida.Replace("R:", resTUR_SS)
-        rutaregistrossalida = rutaregistrossalida.Replace("R:", resTUR_SS)
+        rutaoriginalessalida = rutaoriginalessalida.Replace("R:", carpetaRaiz)
+        rutaregistrossalida = rutaregistrossalida.Replace("R:", carpetaRaiz)
         Dim intContadorBucle As Integer = 0
         ' registra stores this token in the new row so that the row, and its Codigo, can be found
         ' again below.
@@ -83,7 +83,6 @@ Public Class RegistroSalida
         bbddRes.Close()
 
         Dim origen As String = ficherooriginal
-        Dim sourceTIFF As String = ficherooriginal
         Dim strFechaHora As String = Format(Now, "yyyyMMddHHmmss")
         Dim strAnio As String = Year(Now)
         ' Example: with row code 57 and register number 1203, the name is the yyyyMMddHHmmss
@@ -100,8 +99,6 @@ Public Class RegistroSalida
         'traer fecha ISO desde el TUR
         Dim traerfechaiso As New CYROBEXProc
         Dim fechaISO As String = traerfechaiso.fechaiso()
-        'obtenemos el año en curso
-        Dim añoEnCurso As String = Year(Now)
         'Si el fichero origen existe.
         Try
             If File.Exists(origen) Then
@@ -118,7 +115,6 @@ Public Class RegistroSalida
                     Dim converter As New Aspose.Words.Document(origen)
                     converter.SaveToPdf(rutaoriginalessalida & nombreIMG)
                 End If
-                Dim destfichero As String = rutaoriginalessalida & nombreIMG
                 ' A PDF is registered as it is, without conversion.
                 If Path.GetExtension(origen).ToUpper = ".PDF" Then
                     System.IO.File.Copy(origen, rutaoriginalessalida & nombreIMG)
@@ -167,7 +163,6 @@ Public Class RegistroSalida
                     ' The copy in the register folder is the input for the stamp. It is deleted
                     ' further down, so only the _F or _SF file stays there.
                     System.IO.File.Copy(rutaoriginalessalida & nombreIMG, rutaregistrossalida & nombreIMG)
-                    destfichero = rutaregistrossalida & nombreIMG
                     Do While Not File.Exists(rutaregistrossalida & nombreIMG)
                         Application.DoEvents() 'Será el bucle que usted ha definido
                         Threading.Thread.Sleep(500)
@@ -205,7 +200,7 @@ Public Class RegistroSalida
                 ' File.Delete does nothing when the file is already gone, as after the move to
                 ' _SF. Any other failure is ignored here.
                 Try
-                    System.IO.File.Delete(destFirmat.ToString)
+                    System.IO.File.Delete(destFirmat)
                 Catch ex As Exception
                 End Try
 
@@ -225,8 +220,6 @@ Public Class RegistroSalida
                 salida.RESUMEN = resumen
                 salida.DepSalida = delegacion
                 salida.USER_REG = usuario
-                'obtenemos los metadatos del fichero.
-                Dim docc As New FileInfo(nombreIMGFirmat)
                 'Actualizamos los metadatos //// AQUI GRABAMOS EL REGISTRO CON EL DOCUMENTO AGREGADO.
                 Try
                     'Desarrollamos el procedimiento de grabación para cada uno de los ficheros
@@ -469,115 +462,115 @@ Public Class RegistroSalida
                     comando2.CommandType = CommandType.Text
                     ' AddWithValue takes the SQL type from the .NET value, so a Long gives bigint
                     ' and a String gives nvarchar.
-                    Dim parametro As SqlParameter = comando2.Parameters.AddWithValue("@NumeroRegistro", lngNumRegistro)
+                    comando2.Parameters.AddWithValue("@NumeroRegistro", lngNumRegistro)
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@FechaCaptura", fechaISO)
+                        comando2.Parameters.AddWithValue("@FechaCaptura", fechaISO)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@FechaCaptura", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@FechaCaptura", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@OficinaSal", intOficinaSal)
+                        comando2.Parameters.AddWithValue("@OficinaSal", intOficinaSal)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@OficinaSal", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@OficinaSal", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@DepSalida", intDepSalida)
+                        comando2.Parameters.AddWithValue("@DepSalida", intDepSalida)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@DepSalida", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@DepSalida", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@TipoDocumento", intTipoDocumento)
+                        comando2.Parameters.AddWithValue("@TipoDocumento", intTipoDocumento)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@TipoDocumento", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@TipoDocumento", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@USUARIO", usuario)
+                        comando2.Parameters.AddWithValue("@USUARIO", usuario)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@USUARIO", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@USUARIO", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@Destino", strDestino)
+                        comando2.Parameters.AddWithValue("@Destino", strDestino)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@Destino", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@Destino", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@EstadoElv", strEstadoElv)
+                        comando2.Parameters.AddWithValue("@EstadoElv", strEstadoElv)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@EstadoElv", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@EstadoElv", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@Seguridad", intSeguridad)
+                        comando2.Parameters.AddWithValue("@Seguridad", intSeguridad)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@Seguridad", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@Seguridad", DBNull.Value)
                     End Try
 
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@TipoOrigen", intTipoOrigen)
+                        comando2.Parameters.AddWithValue("@TipoOrigen", intTipoOrigen)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@TipoOrigen", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@TipoOrigen", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@TipoFichero", intTipoFichero)
+                        comando2.Parameters.AddWithValue("@TipoFichero", intTipoFichero)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@TipoFichero", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@TipoFichero", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@TipoRemitente", intTipoRemitente)
+                        comando2.Parameters.AddWithValue("@TipoRemitente", intTipoRemitente)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@TipoRemitente", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@TipoRemitente", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@Ncoleg", intNcoleg)
+                        comando2.Parameters.AddWithValue("@Ncoleg", intNcoleg)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@Ncoleg", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@Ncoleg", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@DNI", strDNI)
+                        comando2.Parameters.AddWithValue("@DNI", strDNI)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@DNI", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@DNI", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@ApeNom", strApeNom)
+                        comando2.Parameters.AddWithValue("@ApeNom", strApeNom)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@ApeNom", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@ApeNom", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@EXPNIE", strEXPNIE)
+                        comando2.Parameters.AddWithValue("@EXPNIE", strEXPNIE)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@EXPNIE", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@EXPNIE", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@FICHERO", rutaregistrossalida & nombreIMGFirmat)
+                        comando2.Parameters.AddWithValue("@FICHERO", rutaregistrossalida & nombreIMGFirmat)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@FICHERO", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@FICHERO", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@PROGRAMASALIDA", strProgramaSalida)
+                        comando2.Parameters.AddWithValue("@PROGRAMASALIDA", strProgramaSalida)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@PROGRAMASALIDA", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@PROGRAMASALIDA", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@RESUMEN", resumen)
+                        comando2.Parameters.AddWithValue("@RESUMEN", resumen)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@RESUMEN", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@RESUMEN", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@ANIO", strAnio)
+                        comando2.Parameters.AddWithValue("@ANIO", strAnio)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@ANIO", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@ANIO", DBNull.Value)
                     End Try
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@NombreOrgano", strNombreOrgano)
+                        comando2.Parameters.AddWithValue("@NombreOrgano", strNombreOrgano)
                     Catch
                         ' Unlike the other fields, a failure here sends the text OMITIDO rather
                         ' than NULL.
-                        parametro = comando2.Parameters.AddWithValue("@NombreOrgano", "OMITIDO")
+                        comando2.Parameters.AddWithValue("@NombreOrgano", "OMITIDO")
                     End Try
 
                     Try
-                        parametro = comando2.Parameters.AddWithValue("@USER_REG", strUSER_REG)
+                        comando2.Parameters.AddWithValue("@USER_REG", strUSER_REG)
                     Catch
-                        parametro = comando2.Parameters.AddWithValue("@USER_REG", DBNull.Value)
+                        comando2.Parameters.AddWithValue("@USER_REG", DBNull.Value)
                     End Try
                     ' The connection is opened only here, after all parameters are set, and it is
                     ' closed right after the insert.
@@ -586,9 +579,9 @@ Public Class RegistroSalida
                     comando2.ExecuteNonQuery()
                     bbddRes.Close()
                 Catch ex As Exception
-                    ' A failed insert is only added to resTURSSError. The files stay in place, and
+                    ' A failed insert is only added to erroresRegistro. The files stay in place, and
                     ' the method returns this text instead of the path.
-                    resTURSSError += "Error - acceso a Fichero"
+                    erroresRegistro += "Error - acceso a Fichero"
                 End Try
                 'anotamos el movimiento manual en el colegiado si el expedientes contiene numero de codcolegiado.
                 If salida.Ncoleg > 0 Then
@@ -622,19 +615,19 @@ Public Class RegistroSalida
 
         Catch ex As Exception
             ' Any exception in the file stage returns at once, with the message appended to
-            ' resTURSSError. The number and the registrossalida row stay used.
+            ' erroresRegistro. The number and the registrossalida row stay used.
             strerror = "Error - Se ha producido una excepción: " & ex.Message
             marcaerror = 1
-            resTURSSError += strerror
-            Return resTURSSError
+            erroresRegistro += strerror
+            Return erroresRegistro
         Finally
         End Try
         ' The path is returned only when no database or file error was noted and marcaerror is
         ' still 0. Otherwise the error text is returned.
-        If Len(Trim(resTURSSError)) = 0 Then
+        If Len(Trim(erroresRegistro)) = 0 Then
             registrarsalida = IIf(marcaerror = 0, rutaregistrossalida & nombreIMGFirmat, strerror)
         Else
-            registrarsalida = resTURSSError
+            registrarsalida = erroresRegistro
         End If
     End Function
     ''' <summary>
@@ -643,9 +636,7 @@ Public Class RegistroSalida
     ''' </summary>
     Private Function registra(ByVal archivo As IO.FileInfo, ByVal resumen As String, ByVal delegacion As String, ByVal remite As String, numeroregistro As Long, strcontrol As String) As String
         Dim bbdd As New connabog
-        Dim registro As New Registro
 
-        Dim usuario As String = System.Environment.UserName
         Dim sql As String = ""
         sql = "INSERT INTO reges.dbo.registrossalida (fecha,numeroExpediente,numeroRegistro,destino,destinatario"
         ' The date is sent as yyyyMMdd text, which SQL Server reads the same whatever its language.
@@ -730,7 +721,7 @@ Public Class RegistroSalida
     Private Function controlAleatorio() As String
         controlAleatorio = ""
         For intcontador As Integer = 1 To 3
-            controlAleatorio += Path.GetRandomFileName().Replace(".", "").ToString()
+            controlAleatorio += Path.GetRandomFileName().Replace(".", "")
         Next
     End Function
     ''' <summary>
@@ -920,7 +911,7 @@ Public Class RegistroSalida
     Private Function nombreFicheroAleatorio() As String
         nombreFicheroAleatorio = ""
         For contador As Integer = 1 To 3
-            nombreFicheroAleatorio += Path.GetRandomFileName().Replace(".", "").ToString()
+            nombreFicheroAleatorio += Path.GetRandomFileName().Replace(".", "")
         Next
     End Function
     ''' <summary>
@@ -936,7 +927,7 @@ Public Class RegistroSalida
         Dim mensajeError As String = ""
 
         Try
-            proc.FileName = System.IO.Path.GetFullPath(getParametro("rutapdftotext", cadenaconexion) & System.Convert.ToString("pdftotext.exe"))
+            proc.FileName = System.IO.Path.GetFullPath(getParametro("rutapdftotext", cadenaconexion) & "pdftotext.exe")
             ' Both paths are wrapped in double quotes, so paths that contain spaces stay single
             ' arguments.
             proc.Arguments = Chr(34) & System.IO.Path.GetFullPath(rutaoriginalessalida) & Chr(34) & " " & Chr(34) & System.IO.Path.GetFullPath(System.IO.Path.GetTempPath & archivoConversion) & Chr(34)
@@ -999,7 +990,7 @@ Public Class RegistroSalida
     ''' </summary>
     Private Sub selloRegistro(ByVal cadenaconexion As String, ByVal sourceFile As String, ByVal outputFile As String, ByVal numeroRegistro As String, Optional ByVal watermarkFont As BaseFont = Nothing, Optional ByVal watermarkFontSize As Single = 14.0F, Optional ByVal watermarkFontColor As BaseColor = Nothing, Optional ByVal watermarkFontOpacity As Single = 100.0F, Optional ByVal watermarkRotation As Single = 0.0F)
         Dim mensajeError As String = ""
-        Dim imageTiff As Image = Image.GetInstance(getParametro("selloentrada", cadenaconexion))
+        Dim imagenSello As Image = Image.GetInstance(getParametro("selloentrada", cadenaconexion))
 
         Try
             Dim reader As New PdfReader(sourceFile)
@@ -1017,11 +1008,11 @@ Public Class RegistroSalida
 
             ' CSng parses the parameter text with the current culture, so decimal coordinates must
             ' use its decimal separator. Coordinates are PDF points from the bottom-left corner.
-            imageTiff.SetAbsolutePosition(CSng(getParametro("selloentradacoordenadax", cadenaconexion)), CSng(getParametro("selloentradacoordenaday", cadenaconexion)))
+            imagenSello.SetAbsolutePosition(CSng(getParametro("selloentradacoordenadax", cadenaconexion)), CSng(getParametro("selloentradacoordenaday", cadenaconexion)))
 
             Dim pdfContentByte As PdfContentByte = stamper.GetOverContent(1)
 
-            pdfContentByte.AddImage(imageTiff)
+            pdfContentByte.AddImage(imagenSello)
 
             With pdfContentByte
                 .SaveState()
