@@ -2,7 +2,6 @@ Imports System.IO
 Imports System.Security.Cryptography
 Imports System.Text
 Imports System.Security
-Imports System.ComponentModel
 Imports iTextSharp.text.pdf
 Imports iTextSharp.text
 Imports Aspose.Words
@@ -28,9 +27,7 @@ Public Class CYROBEXProc
         Dim intX As Integer
         For intX = 0 To arrInput.Length - 1
             Dim HexSubSet As Integer = Convert.ToInt32(InputString.Substring(intX * 2, 2), 16)
-            Dim bConvert = New ByteConverter
-            arrInput(intX) = Nothing
-            arrInput(intX) = bConvert.ConvertTo(HexSubSet, GetType(Byte))
+            arrInput(intX) = CByte(HexSubSet)
 
         Next
 
@@ -413,8 +410,6 @@ Public Class CYROBEXProc
                 End If
             End If
 
-
-            Dim fichp12 As New FileInfo(ficherofirmado)
 
         Catch ex As Exception
             ' El llamador no debe dar por sellado un fichero que no lo está
