@@ -47,9 +47,6 @@ Public Class connabog
     ''' Runs the query on the main database through CreateDataSet.
     ''' </summary>
     Public Function ConsultaBD(ByVal pQuery As String) As DataSet
-        Dim conexion As String
-        conexion = StrConexion()
-
         Try
             Return CreateDataSet(pQuery)
         Catch ex As Exception
@@ -303,7 +300,6 @@ Public Class connabog
         Dim strsql As String
         strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha=@fecha"
 
-        Dim objdatos As New connabog()
         Dim dss As DataSet
         Dim dias As Integer
 
@@ -342,7 +338,6 @@ Public Class connabog
         Dim strsql As String
         strsql = "SELECT * FROM FASISFESTIVOS where partido =@partido and fecha=@fecha"
 
-        Dim objdatos As New connabog()
         Dim dss As DataSet
 
         dss = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido), New SqlParameter("@fecha", fechaok))
@@ -367,7 +362,6 @@ Public Class connabog
         Dim strsql As String
         strsql = "SELECT * FROM FPARTIDO where codigo =@partido"
 
-        Dim objdatos As New connabog()
         Dim ds As DataSet
 
         ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido))
@@ -385,13 +379,13 @@ Public Class connabog
     ''' to an integer.
     ''' </summary>
     Public Function imprimir(ByVal numero As Integer) As Integer
-        Dim clave As String
+        Dim strsql As String
         Dim valor As Integer
 
-        clave = "Select claveunica from cabogados3.dbo.fasigna where numero=" & numero
+        strsql = "Select claveunica from cabogados3.dbo.fasigna where numero=" & numero
 
         Dim ds As DataSet
-        ds = CreateDataSet(clave)
+        ds = CreateDataSet(strsql)
         Try
             Dim res As Integer
             res = ds.Tables(0).Rows(0).Item(0)
@@ -407,7 +401,6 @@ Public Class connabog
         Dim strsql As String
         strsql = "SELECT * FROM FPARTIDO where codigo =@partido"
 
-        Dim objdatos As New connabog()
         Dim ds As DataSet
 
         ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@partido", partido))
@@ -447,14 +440,14 @@ Public Class connabog
     End Function
 
     Public Function buscardeleg(ByVal id As String) As String
-        Dim schema As String
+        Dim strsql As String
         Dim ds As DataSet
         Dim strdeleg As String
 
-        schema = "Select id,dni, nombre,DELEGACION from DELEGACIONESDNI where dni=@dni"
+        strsql = "Select id,dni, nombre,DELEGACION from DELEGACIONESDNI where dni=@dni"
 
 
-        ds = CreateDataSetParams(schema, StrConexion(), New SqlParameter("@dni", id))
+        ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@dni", id))
         ' No DELEGACIONESDNI row for this dni makes Rows(0) throw. The caller must expect an
         ' exception, not a default.
         strdeleg = ds.Tables(0).Rows(0).Item("DELEGACION")
@@ -469,13 +462,12 @@ Public Class connabog
     Public Function acceso(ByVal dni As String) As String
 
 
-        Dim scheland As String
+        Dim strsql As String
         Dim ds As New DataSet
-        Dim delegacion As Integer
 
-        scheland = "Select delegacion from delegacionesdni where dni=@dni"
+        strsql = "Select delegacion from delegacionesdni where dni=@dni"
 
-        ds = CreateDataSetParams(scheland, conexDeleg(), New SqlParameter("@dni", dni))
+        ds = CreateDataSetParams(strsql, conexDeleg(), New SqlParameter("@dni", dni))
 
         If ds.Tables(0).Rows.Count > 0 Then
 
@@ -490,10 +482,10 @@ Public Class connabog
     ''' </summary>
     Public Function buscarpdf(ByVal colegiado As String, ByVal trime As String, ByVal ani As String) As String
 
-        Dim schema As String
+        Dim strsql As String
         Dim ds As New DataSet
-        schema = "select fichero from Frecibosn where colegiado=@colegiado and trimestre=@trimestre and anio=@anio"
-        ds = CreateDataSetParams(schema, StrConexion(), New SqlParameter("@colegiado", colegiado), New SqlParameter("@trimestre", trime), New SqlParameter("@anio", ani))
+        strsql = "select fichero from Frecibosn where colegiado=@colegiado and trimestre=@trimestre and anio=@anio"
+        ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@colegiado", colegiado), New SqlParameter("@trimestre", trime), New SqlParameter("@anio", ani))
         Try
             If ds.Tables(0).Rows.Count > 0 Then
                 Return ds.Tables(0).Rows(0).Item(0)
@@ -549,7 +541,6 @@ Public Class connabog
     ''' just reads it.
     ''' </summary>
     Public Function idexp(ByVal deleg As String, ByVal torden As String) As String
-        Dim valor As String
         Dim sql As String
         Dim ds As New DataSet
 
@@ -575,8 +566,6 @@ Public Class connabog
         Catch ex As Exception
             numor = 0
         End Try
-        If torden = "LIS" Then
-        End If
         numor = numor + 1
 
         Return numor
@@ -586,13 +575,13 @@ Public Class connabog
     ''' filled-in number, no assignment or an error.
     ''' </summary>
     Public Function procedimie(ByVal numero As Integer) As String
-        Dim clave As String
+        Dim strsql As String
 
 
-        clave = "Select NUMEROPROC from cabogados3.dbo.fasigna where claveunica=" & numero & " AND (NUMEROPROC='' Or NUMEROPROC is Null)"
+        strsql = "Select NUMEROPROC from cabogados3.dbo.fasigna where claveunica=" & numero & " AND (NUMEROPROC='' Or NUMEROPROC is Null)"
 
         Dim ds As DataSet
-        ds = CreateDataSet(clave)
+        ds = CreateDataSet(strsql)
         Try
             If ds.Tables(0).Rows.Count > 0 Then
                 Return "SI"
@@ -1001,12 +990,12 @@ Public Class connabog
     ''' Returns 0 when no assignment has this registro or the value cannot convert.
     ''' </summary>
     Public Function claveunica(ByVal nie As String) As Integer
-        Dim clave As String
+        Dim strsql As String
 
-        clave = "Select claveunica from cabogados3.dbo.fasigna where registro=@nie"
+        strsql = "Select claveunica from cabogados3.dbo.fasigna where registro=@nie"
 
         Dim ds As DataSet
-        ds = CreateDataSetParams(clave, StrConexion(), New SqlParameter("@nie", nie))
+        ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@nie", nie))
         Try
             Dim res As Integer
 
