@@ -9,7 +9,7 @@ Public Module RegistroEntradaFichaDAL
     Public Sub Add(ByVal objRegistroEntradaFicha As RegistroEntradaFicha)
         'Setup new Class using EntityConnection string
         Using objREGESEntities As New REGESEntities1(GetEntityConnectionString())
-            Dim conn As New connabog
+
             'Add newRegistroEntradaFicha into the context
             objREGESEntities.RegistroEntradaFicha.AddObject(objRegistroEntradaFicha)
             'Call Save Changes
@@ -22,7 +22,6 @@ Public Module RegistroEntradaFichaDAL
 
     Public Function GetEntityConnectionString() As String
 
-        Dim sEntityFileName As String = "FichaEntrada.edmx"
         Dim sProviderName As String = "System.Data.SqlClient"
         Const sDatabase As String = "REGES"
         Const sDataSource As String = "dbhost.example"

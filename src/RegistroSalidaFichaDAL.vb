@@ -22,7 +22,6 @@ Public Module RegistroSalidaFichaDAL
 
     Public Function GetEntityConnectionString() As String
 
-        Dim sEntityFileName As String = "FichaSalida.edmx"
         Dim sProviderName As String = "System.Data.SqlClient"
         Const sDatabase As String = "REGES"
         Const sDataSource As String = "dbhost.example"
