@@ -487,12 +487,12 @@ Public Class Registro
             ' Definimos el código de la query que bloquea el número de registro
             sqlBloqueaNumeroRegistro = "UPDATE Parametros SET bloqueado = 1 WHERE clave = @clave AND bloqueado = 0;"
             ' Y su conexión
-            Dim cnnRegEntrada As New SqlClient.SqlConnection(My.Settings.ConnectionString)
-            cnnRegEntrada.Open()
-            queryBloqueaNumeroRegistro = New SqlClient.SqlCommand(sqlBloqueaNumeroRegistro, cnnRegEntrada)
+            Dim cnnBloqueoNumeroRegistro As New SqlClient.SqlConnection(My.Settings.ConnectionString)
+            cnnBloqueoNumeroRegistro.Open()
+            queryBloqueaNumeroRegistro = New SqlClient.SqlCommand(sqlBloqueaNumeroRegistro, cnnBloqueoNumeroRegistro)
             queryBloqueaNumeroRegistro.Parameters.AddWithValue("@clave", tipoRegistro & Year(Now))
             ' Sin fila para la clave (primer número del año) no hay nada que bloquear: getNumeroRegistro la crea bloqueada
-            Dim queryExisteNumeroRegistro As New SqlClient.SqlCommand("SELECT COUNT(*) FROM Parametros WHERE clave = @clave;", cnnRegEntrada)
+            Dim queryExisteNumeroRegistro As New SqlClient.SqlCommand("SELECT COUNT(*) FROM Parametros WHERE clave = @clave;", cnnBloqueoNumeroRegistro)
             queryExisteNumeroRegistro.Parameters.AddWithValue("@clave", tipoRegistro & Year(Now))
 
             ' Ejecutamos mientras no se bloquee el registro
@@ -503,7 +503,7 @@ Public Class Registro
             ' Liberamos recursos
             queryBloqueaNumeroRegistro.Dispose()
             ' Cerramos conexión
-            cnnRegEntrada.Close()
+            cnnBloqueoNumeroRegistro.Close()
             Return True
 
         Catch ex As Exception
@@ -620,7 +620,6 @@ Public Class Registro
         Dim sqlDesbloqueaNumeroRegistro As String
         Dim cnnDesbloqueoNumeroRegistro As SqlClient.SqlConnection
         Dim queryDesbloqueoNumeroRegistro As SqlClient.SqlCommand
-        Dim resultadoQueryDesbloqueaNumeroRegistro As Boolean = False
 
         Try
 

@@ -387,9 +387,7 @@ Public Class connabog
         Dim ds As DataSet
         ds = CreateDataSet(strsql)
         Try
-            Dim res As Integer
-            res = ds.Tables(0).Rows(0).Item(0)
-            valor = res
+            valor = ds.Tables(0).Rows(0).Item(0)
         Catch ex As Exception
             valor = 0
         End Try
@@ -997,10 +995,7 @@ Public Class connabog
         Dim ds As DataSet
         ds = CreateDataSetParams(strsql, StrConexion(), New SqlParameter("@nie", nie))
         Try
-            Dim res As Integer
-
-            res = ds.Tables(0).Rows(0).Item(0)
-            Return res
+            Return ds.Tables(0).Rows(0).Item(0)
         Catch ex As Exception
             Return 0
         End Try
